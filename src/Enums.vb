@@ -34,4 +34,9 @@ End Enum
 Public Enum enumConvertPriority
     Quality = 0
     Speed = 1
+    ''' <summary>
+    ''' Other versions' names for Quality: the cloud is tried first.
+    ''' </summary>
+    Accuracy = Quality
+    BalanceSpeed = Quality
 End Enum

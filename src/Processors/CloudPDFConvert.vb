@@ -7,7 +7,7 @@ Namespace Processors
 Public Class CloudPDFConvert
     Inherits BaseProcessor
 
-    Private Const API_BASE_URL As String = "http://api.pdfservice.example/api"
+    Private Shared ReadOnly API_BASE_URL As String = Zenvitor.CommUtilities.Config.GetSetting("CloudApiBaseUrl", "http://api.pdfservice.example/api")
 
     Public Structure ClientInfo
         Public Property brand As String

@@ -1,6 +1,6 @@
 Namespace Processors
     Public Class Functions
-        Enum FunctionNames
+        Enum enumActionType
             ''' <summary>
             ''' Members after Unknown count up from 0, so inserting one renumbers every later tool
             ''' ID.
@@ -47,36 +47,38 @@ Namespace Processors
             EditPdf
 
             OCR
+
+            OCR2
         End Enum
-        Private Shared dict As New Dictionary(Of String, FunctionNames) From {
-            {"pdf-to-word", FunctionNames.PdfToWord},
-            {"pdf-to-excel", FunctionNames.PdfToExcel},
-            {"pdf-to-ppt", FunctionNames.PdfToPPT},
-            {"pdf-to-html", FunctionNames.PdfToHtml},
-            {"pdf-to-text", FunctionNames.PdfToText},
-            {"pdf-to-data", FunctionNames.PdfToData},
-            {"pdf-to-image", FunctionNames.PdfToImage},
-            {"merge-pdf", FunctionNames.MergePdf},
-            {"image-to-pdf", FunctionNames.ImageToPdf},
-            {"split-pdf", FunctionNames.SplitPdf},
-            {"sign-pdf", FunctionNames.SignPdf},
-            {"watermark-pdf", FunctionNames.WatermarkPdf},
-            {"protect-pdf", FunctionNames.ProtectPdf},
-            {"unlock-pdf", FunctionNames.UnlockPdf},
-            {"compress-pdf", FunctionNames.CompressPdf},
-            {"rotate-pdf", FunctionNames.RotatePdf},
-            {"word-to-pdf", FunctionNames.WordToPdf},
-            {"excel-to-pdf", FunctionNames.ExcelToPdf},
-            {"ppt-to-pdf", FunctionNames.PPTToPdf},
-            {"edit-pdf", FunctionNames.EditPdf},
-            {"ocr", FunctionNames.OCR}
+        Private Shared dict As New Dictionary(Of String, enumActionType) From {
+            {"pdf-to-word", enumActionType.PdfToWord},
+            {"pdf-to-excel", enumActionType.PdfToExcel},
+            {"pdf-to-ppt", enumActionType.PdfToPPT},
+            {"pdf-to-html", enumActionType.PdfToHtml},
+            {"pdf-to-text", enumActionType.PdfToText},
+            {"pdf-to-data", enumActionType.PdfToData},
+            {"pdf-to-image", enumActionType.PdfToImage},
+            {"merge-pdf", enumActionType.MergePdf},
+            {"image-to-pdf", enumActionType.ImageToPdf},
+            {"split-pdf", enumActionType.SplitPdf},
+            {"sign-pdf", enumActionType.SignPdf},
+            {"watermark-pdf", enumActionType.WatermarkPdf},
+            {"protect-pdf", enumActionType.ProtectPdf},
+            {"unlock-pdf", enumActionType.UnlockPdf},
+            {"compress-pdf", enumActionType.CompressPdf},
+            {"rotate-pdf", enumActionType.RotatePdf},
+            {"word-to-pdf", enumActionType.WordToPdf},
+            {"excel-to-pdf", enumActionType.ExcelToPdf},
+            {"ppt-to-pdf", enumActionType.PPTToPdf},
+            {"edit-pdf", enumActionType.EditPdf},
+            {"ocr", enumActionType.OCR}
                                                    }
 
         ''' <summary>
         ''' Unknown, or any tool without a key, returns "unknown"; both ContainsValue and Single
         ''' scan every entry.
         ''' </summary>
-        Public Shared Function GetName(func As FunctionNames) As String
+        Public Shared Function GetName(func As enumActionType) As String
             If dict.ContainsValue(func) Then
                 ' Single throws if two keys share this value, so each tool must appear only once
                 ' in dict.
@@ -90,11 +92,23 @@ Namespace Processors
         ''' Key matching is case-sensitive, so "Merge-PDF" returns Unknown; a Nothing name throws
         ''' ArgumentNullException.
         ''' </summary>
-        Public Shared Function GetID(name As String) As FunctionNames
+        Public Shared Function GetID(name As String) As enumActionType
             If dict.ContainsKey(name) Then
                 Return dict(name)
             End If
-            Return FunctionNames.Unknown
+            Return enumActionType.Unknown
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Another version's name for Functions: the same list of names, reached as
+    ''' Actions.enumActionType and Actions.GetActionName.
+    ''' </summary>
+    Public Class Actions
+        Inherits Functions
+
+        Public Shared Function GetActionName(func As enumActionType) As String
+            Return GetName(func)
         End Function
     End Class
 End Namespace

@@ -1,8 +1,9 @@
 Namespace Processors
     ''' <summary>
-    ''' This class declares no members, so it exposes only what Object provides.
+    ''' The same helper as FennoTix.Helper, reached from inside Namespace Processors.
     ''' </summary>
     Public Class Helper
+        Inherits FennoTix.Helper
 
     End Class
 End Namespace

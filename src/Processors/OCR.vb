@@ -168,7 +168,7 @@ Namespace Processors
         End Enum
 
         Private m_options As Options = Nothing
-        Private m_serverUrl As String = "https://cloud.ocrsdk.com"
+        Private m_serverUrl As String = Config.GetSetting("OcrSdkServerUrl", "https://cloud.ocrsdk.com")
         Private m_progressChangedDelegate As ProgressChangedDelegate = Nothing
 
         ''' <summary>
@@ -414,7 +414,7 @@ Namespace Processors
 
             Else
                 'ocr space
-                Dim uploadUrl As String = "https://apipro3.ocr.space/parse/image"
+                Dim uploadUrl As String = Config.GetSetting("OcrSpaceUrl", "https://apipro3.ocr.space/parse/image")
                 Dim header As New EasyHttp.HttpHeaders()
                 header.Add("apikey", "YOUR_OCRSPACE_API_KEY")
                 Dim postData As New Specialized.NameValueCollection()
@@ -454,7 +454,7 @@ Namespace Processors
             If File.Exists(options.OutputFile) Then
                 Dim meta As New FileMetaInfo()
                 ' Files that FileInfo cannot inspect are reported with a fixed PageCount of 1.
-                If FileInfo.GetFileType(options.OutputFile) <> FileType.OTHER Then
+                If FileInfo.GetFileType(options.OutputFile) <> EnumFileType.Unknown Then
                     meta.FileName = options.OutputFile
                     meta.Info = FileInfo.GetInfo(options.OutputFile, "")
                     result.OutputFiles.Add(meta)

@@ -148,6 +148,10 @@ Namespace Processors
             Return Utils.GetJsonValueFromKey(Args, keys)
         End Function
 
+        Friend Function GetArgs(ByVal key As String) As Object
+            Return GetArgs(New String() {key})
+        End Function
+
         Friend Function GetArg(ByVal obj As Newtonsoft.Json.Linq.JObject, ByVal key As String, Optional ByVal default_value As Object = "") As String
             Dim v = GetArgs(obj, New String() {key}, "")
             If v IsNot Nothing Then
