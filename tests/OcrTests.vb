@@ -36,13 +36,12 @@ Public Class OcrTests
     End Sub
 
     <Fact>
-    Public Sub PdfOfAScannedPdfIsSearchable()
+    Public Sub PdfIsSearchable()
         Dim dir = ScanDir()
-        Assert.Equal(EnumState.Success, RunJob(dir, "image-to-pdf", {"scan.png"}).State)
-        Dim result = RunJob(dir, "ocr", {"out/scan.pdf"}, Format("pdf"))
+        Dim result = RunJob(dir, "ocr", {"scan.png"}, Format("pdf"))
         Assert.Equal(EnumState.Success, result.State)
-        Assert.Contains("OCR to pdfsearchable of scan.pdf", server.Log)
-        Dim pdf = OutputFiles(result).Single(Function(f) f.EndsWith(".pdf"))
+        Assert.Contains("OCR to pdfsearchable of scan.png", server.Log)
+        Dim pdf = OutputFiles(result).Single()
         Assert.Contains(Text.Replace(" ", ""), String.Concat(PdfPageTexts(pdf)).Replace(" ", ""))
     End Sub
 

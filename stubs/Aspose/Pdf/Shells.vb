@@ -74,7 +74,6 @@ Namespace Aspose.Pdf
 
     Partial Public Class Page
         Public ReadOnly Property Resources As New Resources()
-        Public ReadOnly Property Paragraphs As New Paragraphs()
     End Class
 
     Public Class Resources
@@ -89,18 +88,6 @@ Namespace Aspose.Pdf
         Public Sub Save(stream As Stream, format As System.Drawing.Imaging.ImageFormat)
             Throw New NotSupportedException("not in this stand-in yet")
         End Sub
-    End Class
-
-    Public Class Paragraphs
-        Public Sub Add(paragraph As Image)
-            Throw New NotSupportedException("not in this stand-in yet")
-        End Sub
-    End Class
-
-    Public Class Image
-        Public Property ImageStream As Stream
-        Public Property HorizontalAlignment As HorizontalAlignment
-        Public Property VerticalAlignment As VerticalAlignment
     End Class
 
 End Namespace
