@@ -20,14 +20,15 @@ Public Module TestHelper
 
     ''' <summary>
     ''' Writes task.json in dir and runs it. files holds names in dir, each optionally
-    ''' "name|password".
+    ''' "name|password" or "name|password|rotate_flip".
     ''' </summary>
     Public Function RunJob(dir As String, func As String, files As String(), Optional args As Object = Nothing, Optional priority As String = "speed", Optional pageRange As String = Nothing) As ProcessResult
         Dim task As New JObject From {
             {"function", func},
             {"files", New JArray(files.Select(Function(f) New JObject From {
                 {"filename", Path.Combine(dir, f.Split("|"c)(0))},
-                {"password", If(f.Contains("|"), f.Split("|"c)(1), "")}}))},
+                {"password", If(f.Contains("|"), f.Split("|"c)(1), "")},
+                {"rotate_flip", If(f.Split("|"c).Length > 2, f.Split("|"c)(2), "")}}))},
             {"output_dir", Path.Combine(dir, "out")},
             {"priority", priority},
             {"args", If(args Is Nothing, New JObject(), JObject.FromObject(args))}}

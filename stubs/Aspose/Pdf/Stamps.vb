@@ -1,5 +1,6 @@
-' Stand-in for the Aspose.Pdf stamps (the paid Aspose.Pdf library). TextStamp and PdfPageStamp are
-' drawn on the page with PDFsharp's XGraphics; ImageStamp is not in this stand-in yet.
+' Stand-in for the Aspose.Pdf stamps (the paid Aspose.Pdf library). TextStamp, PdfPageStamp and
+' ImageStamp are drawn on the page with PDFsharp's XGraphics.
+Imports System.Drawing.Imaging
 Imports PdfSharp.Drawing
 Imports PdfSharp.Pdf
 
@@ -7,8 +8,8 @@ Namespace Aspose.Pdf
 
     ' Placement: the stamp box is aligned on the page (None: at the bottom-left corner), the
     ' margins keep it off the aligned edges, XIndent moves it right and YIndent up, and it is
-    ' turned RotateAngle degrees counter-clockwise about its centre. Zoom, Width, Height and
-    ' OutlineWidth are kept but not used; Opacity applies to text.
+    ' turned RotateAngle degrees counter-clockwise about its centre. Opacity applies to text and
+    ' images; Width, Height and Zoom size an image; OutlineWidth is kept but not used.
     Public MustInherit Class Stamp
         Public Property Background As Boolean
         Public Property HorizontalAlignment As HorizontalAlignment
@@ -81,10 +82,15 @@ Namespace Aspose.Pdf
         End Sub
     End Class
 
-    ' Another PDF page drawn at its own size.
+    ' Another PDF page drawn at its own size. Debian's wkhtmltopdf (built on a Qt without
+    ' wkhtmltopdf's patches) paints its page and the root element's box white before the HTML,
+    ' whatever their background; those white fills from the corner are left out, so that the page
+    ' under the stamp shows through.
     Public Class PdfPageStamp
         Inherits Stamp
 
+        Private Shared ReadOnly Latin1 As System.Text.Encoding = System.Text.Encoding.GetEncoding(28591)
+        Private Shared ReadOnly Paper As New System.Text.RegularExpressions.Regex("\b1 1 1 scn(\s+/\S+ gs)?\s+q\s+(\S+\s+){6}cm\s+0 0 \S+ \S+ re\s+f\b")
         Private ReadOnly _source As Page
         Private _form As XPdfForm
 
@@ -94,7 +100,17 @@ Namespace Aspose.Pdf
 
         Friend Overrides Function Measure(g As XGraphics) As XSize
             If _form Is Nothing Then
-                _form = XPdfForm.FromStream(New MemoryStream(_source.Owner.PlainBytes()))
+                Using copy As New Document(New MemoryStream(_source.Owner.PlainBytes()))
+                    For Each c As PdfSharp.Pdf.Advanced.PdfContent In copy.Edit().Pages(_source.Index).Contents
+                        Dim t = Latin1.GetString(c.Stream.UnfilteredValue)
+                        Dim u = Paper.Replace(t, Function(m) m.Value.Remove(m.Length - 1) & "n")
+                        If u = t Then Continue For
+                        c.Stream.Value = Latin1.GetBytes(u)
+                        c.Elements.Remove("/Filter")
+                        c.Elements.Remove("/DecodeParms")
+                    Next
+                    _form = XPdfForm.FromStream(New MemoryStream(copy.PlainBytes()))
+                End Using
                 _form.PageNumber = _source.Number
             End If
             Return New XSize(_form.PointWidth, _form.PointHeight)
@@ -105,22 +121,46 @@ Namespace Aspose.Pdf
         End Sub
     End Class
 
+    ' An image file, Width x Height points (at first its size in pixels) times Zoom.
     Public Class ImageStamp
         Inherits Stamp
 
         Private ReadOnly _file As String
+        Private _image As PdfSharp.Drawing.XImage, _imageOpacity As Double
 
         Public Sub New(file As String)
             _file = file
+            Using bmp As New Bitmap(New MemoryStream(System.IO.File.ReadAllBytes(file)))
+                Width = bmp.Width : Height = bmp.Height
+            End Using
         End Sub
 
         Friend Overrides Function Measure(g As XGraphics) As XSize
-            Throw New NotSupportedException("not in this stand-in yet")
+            Return New XSize(Width * Zoom, Height * Zoom)
         End Function
 
+        ' Drawn from a PNG copy whose alpha is multiplied by Opacity, made once for all pages.
         Friend Overrides Sub Draw(g As XGraphics, size As XSize)
-            Throw New NotSupportedException("not in this stand-in yet")
+            If _image Is Nothing OrElse _imageOpacity <> Opacity Then _image = MakeImage()
+            g.DrawImage(_image, 0, 0, size.Width, size.Height)
         End Sub
+
+        Private Function MakeImage() As PdfSharp.Drawing.XImage
+            _imageOpacity = Opacity
+            Dim png As New MemoryStream()
+            Using src As New Bitmap(New MemoryStream(System.IO.File.ReadAllBytes(_file))), bmp As New Bitmap(src)
+                Dim data = bmp.LockBits(New System.Drawing.Rectangle(0, 0, bmp.Width, bmp.Height), ImageLockMode.ReadWrite, PixelFormat.Format32bppArgb)
+                Dim px(data.Stride * bmp.Height - 1) As Byte
+                Runtime.InteropServices.Marshal.Copy(data.Scan0, px, 0, px.Length)
+                For i = 3 To px.Length - 1 Step 4
+                    px(i) = CByte(px(i) * Math.Max(0, Math.Min(1, Opacity)))
+                Next
+                Runtime.InteropServices.Marshal.Copy(px, 0, data.Scan0, px.Length)
+                bmp.UnlockBits(data)
+                bmp.Save(png, ImageFormat.Png)
+            End Using
+            Return PdfSharp.Drawing.XImage.FromStream(png)
+        End Function
     End Class
 
 End Namespace
