@@ -269,6 +269,7 @@ Public Class CloudPDFConvert
 
         Dim processResult As New ProcessResult()
         processResult.State = EnumState.Checking
+        processResult.ConvertPriority = enumConvertPriority.Quality
 
         Try
             m_progressChangedDelegate = onProgressChangedDelegate

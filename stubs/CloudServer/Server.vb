@@ -9,7 +9,7 @@
 ' recognition runs Debian's tesseract (PDFs rasterised by pdftoppm first, pages joined by qpdf).
 ' Start: mono CloudServer.exe <port> <path to FennoTix.exe>. It logs each request and task to stdout.
 ' POST /fail-next?message=... makes the next task (cloud or OCR) fail with that message.
-Public Module Server
+Friend Module Server
     Private Base, ExePath, WorkDir, FailNext As String
     Private LastId As Integer
     Private ReadOnly Issued As New Collections.Concurrent.ConcurrentDictionary(Of String, Boolean)  ' object keys handed out
@@ -37,7 +37,8 @@ Public Module Server
         End If
         Base = "http://127.0.0.1:" & args(0)
         ExePath = Path.GetFullPath(args(1))
-        WorkDir = Path.Combine(Path.GetTempPath(), "fennotix-cloudserver-" & Guid.NewGuid().ToString("N"))
+        WorkDir = Path.Combine(Path.GetTempPath(), "fennotix-cloudserver-" & args(0))
+        If Directory.Exists(WorkDir) Then Directory.Delete(WorkDir, True)
         Dim listener As New HttpListener()
         listener.Prefixes.Add(Base & "/")
         listener.Start()
@@ -217,7 +218,7 @@ Public Module Server
                 Dim m = Regex.Match(line, "Progress: (\d+)%")
                 If m.Success Then job.Progress = CInt(m.Groups(1).Value)
             End Sub)
-        Dim outputs = If(Directory.Exists(outDir), Directory.GetFiles(outDir, "*", SearchOption.AllDirectories), New String() {})
+        Dim outputs = If(Directory.Exists(outDir), Directory.GetFiles(outDir, "*", SearchOption.AllDirectories).OrderBy(Function(f) f).ToArray(), New String() {})
         If outputs.Length = 0 Then Throw New Exception("The conversion gave no output")
         Return outputs
     End Function
