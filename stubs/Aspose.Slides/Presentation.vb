@@ -1,5 +1,5 @@
 ' Stand-in for Aspose.Slides (Presentation, LoadOptions, SlideCollection, DocumentProperties and
-' Export: SaveFormat, PdfOptions, PdfTextCompression, PdfCompliance). A .pptx is read with
+' Export.SaveFormat/PdfOptions/PdfTextCompression/PdfCompliance). A .pptx is read with
 ' DocumentFormat.OpenXml, a .ppt with NPOI; slides are saved to PDF by Debian's LibreOffice
 ' (soffice) and the chosen ones kept with PDFsharp.
 Imports Stubs.Office
@@ -38,63 +38,53 @@ Namespace Aspose.Slides
         Public Property CreatedTime As DateTime
         Public Property LastSavedTime As DateTime
         Public Property LastPrinted As DateTime
-
-        Friend Sub Fill(props As List(Of KeyValuePair(Of String, Object)))
-            For Each kv In props
-                Dim p = Me.GetType().GetProperty(kv.Key)
-                If p IsNot Nothing Then p.SetValue(Me, If(p.PropertyType Is GetType(DateTime), CDate(kv.Value), CStr(kv.Value)))
-            Next
-        End Sub
     End Class
 
     Public Class Presentation
         Implements IDisposable
-        Private m_file As Byte()
-        Private m_ext As String
-        Private m_count As Integer = -1
+        Private m_file As Byte(), m_ext As String, m_count As Integer = -1
 
         Public Sub New(file As String)
             Me.New(file, Nothing)
         End Sub
 
         Public Sub New(file As String, loadOptions As LoadOptions)
-            If file Is Nothing Then Throw New ArgumentNullException("file")
             If Not IO.File.Exists(file) Then Throw New FileNotFoundException("File not found: " & file, file)
             Slides = New SlideCollection(AddressOf CountSlides)
             DocumentProperties = New DocumentProperties()
             Dim password = If(loadOptions Is Nothing, Nothing, loadOptions.Password)
+            Dim props As List(Of KeyValuePair(Of String, Object))
             Try
-                Dim data = OfficeFile.Decrypt(IO.File.ReadAllBytes(file), password)
-                If OfficeFile.IsZip(data) Then
-                    Using p = DocumentFormat.OpenXml.Packaging.PresentationDocument.Open(New MemoryStream(data), False)
+                m_file = OfficeFile.Decrypt(IO.File.ReadAllBytes(file), password)
+                If OfficeFile.IsZip(m_file) Then
+                    Using p = DocumentFormat.OpenXml.Packaging.PresentationDocument.Open(New MemoryStream(m_file), False)
                         Dim ids = p.PresentationPart.Presentation.SlideIdList
                         m_count = If(ids Is Nothing, 0, ids.ChildElements.Count)
-                        DocumentProperties.Fill(OfficeFile.PackageProps(p, p.ExtendedFilePropertiesPart))
+                        props = OfficeFile.PackageProps(p, p.ExtendedFilePropertiesPart)
                     End Using
                     m_ext = ".pptx"
-                ElseIf OfficeFile.IsOle(data) Then
-                    Dim fs As New NPOI.POIFS.FileSystem.POIFSFileSystem(New MemoryStream(data))
+                ElseIf OfficeFile.IsOle(m_file) Then
+                    Dim fs = OfficeFile.Ole(m_file)
                     If Not fs.Root.HasEntry("PowerPoint Document") Then Throw New InvalidDataException("No PowerPoint document stream.")
-                    If fs.Root.HasEntry("EncryptedSummary") Then
-                        If String.IsNullOrEmpty(password) Then Throw OfficeFile.PasswordMissing()
-                        Throw New PasswordException("This password-protected PowerPoint 97-2003 presentation cannot be decrypted.")
-                    End If
-                    DocumentProperties.Fill(OfficeFile.OleProps(OfficeFile.OlePropertySet(fs, NPOI.HPSF.SummaryInformation.DEFAULT_STREAM_NAME),
-                                                                OfficeFile.OlePropertySet(fs, NPOI.HPSF.DocumentSummaryInformation.DEFAULT_STREAM_NAME)))
+                    If fs.Root.HasEntry("EncryptedSummary") Then Throw OfficeFile.PasswordError(password, "This password-protected PowerPoint 97-2003 presentation cannot be decrypted.")
+                    props = OfficeFile.OleProps(fs)
                     m_ext = ".ppt"
                 Else
                     Throw New InvalidDataException("Not a .pptx or .ppt file.")
                 End If
-                m_file = data
             Catch ex As Exception When Not TypeOf ex Is PasswordException
                 Throw OfficeFile.Damaged(ex)
             End Try
+            For Each kv In props
+                Dim prop = GetType(DocumentProperties).GetProperty(kv.Key)
+                If prop IsNot Nothing Then prop.SetValue(DocumentProperties, If(prop.PropertyType Is GetType(DateTime), CDate(kv.Value), CStr(kv.Value)))
+            Next
         End Sub
 
         Public ReadOnly Property Slides As SlideCollection
         Public ReadOnly Property DocumentProperties As DocumentProperties
 
-        ' A .ppt is counted from its PDF (hidden slides included).
+        ' A .ppt is counted on its PDF (hidden slides included).
         Private Function CountSlides() As Integer
             If m_count < 0 Then m_count = OfficeFile.OpenPdf(ToPdf(New Export.PdfOptions())).PageCount
             Return m_count
@@ -111,19 +101,17 @@ Namespace Aspose.Slides
             End Try
         End Function
 
-        ''' <summary>Saves the given slides (numbers from 1, in the given order) as a PDF.</summary>
+        ''' <summary>Saves the given slides (numbered from 1, in the given order) as a PDF.</summary>
         Public Sub Save(fname As String, slides As Integer(), format As Export.SaveFormat, options As Export.PdfOptions)
             If slides Is Nothing Then Throw New ArgumentNullException("slides")
-            If format <> Export.SaveFormat.Pdf Then Throw New NotSupportedException("Only PDF saving is supported.")
             options = If(options, New Export.PdfOptions())
             Dim count = Me.Slides.Count
             For Each n In slides
                 If n < 1 OrElse n > count Then Throw New ArgumentOutOfRangeException("slides", n, String.Format("Slide number {0} is outside 1..{1}.", n, count))
             Next
             Dim pdf = OfficeFile.OpenPdf(ToPdf(options))
-            If pdf.PageCount <> count Then Throw New InvalidOperationException(String.Format("The presentation has {0} slides but was laid out on {1} pages.", count, pdf.PageCount))
-            File.WriteAllBytes(fname, OfficeFile.SavePdf(slides.Select(Function(n) pdf.Pages(n - 1)),
-                                                          If(options.Compliance = Export.PdfCompliance.Pdf15, 15, 0),
+            If pdf.PageCount <> count Then Throw New InvalidOperationException(String.Format("{0} slides were laid out on {1} pages.", count, pdf.PageCount))
+            File.WriteAllBytes(fname, OfficeFile.SavePdf(slides.Select(Function(n) pdf.Pages(n - 1)), If(options.Compliance = Export.PdfCompliance.Pdf15, 15, 0),
                                                           options.TextCompression = Export.PdfTextCompression.Flate))
         End Sub
 
@@ -151,9 +139,9 @@ Namespace Aspose.Slides.Export
     End Enum
 
     Public Class PdfOptions
-        ''' <summary>JPEG quality (1-100) of pictures in the PDF.</summary>
+        ''' <summary>JPEG quality (1-100) of pictures.</summary>
         Public Property JpegQuality As Byte = 90
-        ''' <summary>Kept for callers; LibreOffice writes metafiles as vector graphics.</summary>
+        ''' <summary>Accepted; LibreOffice keeps metafiles as vector graphics.</summary>
         Public Property SaveMetafilesAsPng As Boolean
         Public Property TextCompression As PdfTextCompression = PdfTextCompression.Flate
         Public Property Compliance As PdfCompliance = PdfCompliance.Pdf15

@@ -1,8 +1,7 @@
-' Shared helper of the stand-ins for Aspose.Words, Aspose.Slides and Aspose.Cells (and other
-' stand-ins): SOffice hands file conversions on to Debian's LibreOffice (soffice --headless);
-' OfficeFile holds the file checks, decryption, property reading and PDF page handling they share.
+' Shared helper of the stand-ins for Aspose.Words, Aspose.Slides, Aspose.Cells and others:
+' SOffice hands conversions on to Debian's LibreOffice (soffice --headless); OfficeFile holds the
+' file checks, decryption, property reading and PDF page handling they share.
 Imports System.Diagnostics
-Imports System.Text
 Imports PdfSharp.Pdf
 Imports PdfSharp.Pdf.IO
 
@@ -16,31 +15,31 @@ Namespace Stubs.Office
         Friend Property TimeoutSeconds As Integer = 300
 
         ''' <summary>
-        ''' Converts inputFile with `soffice --headless [--infilter=..] --convert-to targetFormat`
-        ''' (e.g. "pdf", "rtf", "docx", or "pdf:impress_pdf_Export:{json options}") and returns the
-        ''' path of the output file, alone in a new temporary folder that the caller removes.
-        ''' Calls run one at a time, with a profile private to this process.
+        ''' Runs `soffice --headless [--infilter=..] --convert-to targetFormat` (e.g. "pdf", "rtf",
+        ''' "docx", "pdf:impress_pdf_Export:{json}") and returns the output file's path, alone in a
+        ''' new temporary folder that the caller removes. One call at a time, with a profile private
+        ''' to this process.
         ''' </summary>
         Friend Function Convert(inputFile As String, targetFormat As String, Optional infilter As String = Nothing) As String
             If Not File.Exists(inputFile) Then Throw New FileNotFoundException("File not found: " & inputFile, inputFile)
-            Dim outDir = Path.Combine(Path.GetTempPath(), "soffice-out-" & Guid.NewGuid().ToString("N"))
-            Directory.CreateDirectory(outDir)
-            Dim log As New StringBuilder()
+            Dim outDir = NewTempFolder("soffice-out-")
+            Dim log As New Text.StringBuilder()
             SyncLock Gate
                 If m_profile Is Nothing Then
+                    For Each old In Directory.GetDirectories(Path.GetTempPath(), "soffice-profile-*") ' left by ended processes
+                        If Not Directory.Exists("/proc/" & old.Substring(old.LastIndexOf("-"c) + 1)) Then DeleteFolder(old)
+                    Next
                     m_profile = Path.Combine(Path.GetTempPath(), "soffice-profile-" & Process.GetCurrentProcess().Id)
                     AddHandler AppDomain.CurrentDomain.ProcessExit, Sub() DeleteFolder(m_profile)
                 End If
-                Dim args As New StringBuilder("--headless --norestore --nolockcheck ")
-                args.Append(Quote("-env:UserInstallation=" & New Uri(m_profile & "/").AbsoluteUri.TrimEnd("/"c)))
-                If Not String.IsNullOrEmpty(infilter) Then args.Append(" " & Quote("--infilter=" & infilter))
-                args.Append(" --convert-to " & Quote(targetFormat) & " --outdir " & Quote(outDir) & " " & Quote(Path.GetFullPath(inputFile)))
+                Dim args = "--headless --norestore --nolockcheck " & Quote("-env:UserInstallation=" & New Uri(m_profile & "/").AbsoluteUri.TrimEnd("/"c)) &
+                    If(String.IsNullOrEmpty(infilter), "", " " & Quote("--infilter=" & infilter)) &
+                    " --convert-to " & Quote(targetFormat) & " --outdir " & Quote(outDir) & " " & Quote(Path.GetFullPath(inputFile))
                 Using p As New Process()
-                    p.StartInfo = New ProcessStartInfo("soffice", args.ToString()) With {
-                        .UseShellExecute = False, .CreateNoWindow = True,
-                        .RedirectStandardOutput = True, .RedirectStandardError = True}
+                    p.StartInfo = New ProcessStartInfo("soffice", args) With {
+                        .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True}
                     Dim collect As DataReceivedEventHandler = Sub(s, e)
-                                                                  If e.Data IsNot Nothing Then SyncLock log : log.AppendLine(e.Data) : End SyncLock
+                                                                  SyncLock log : log.AppendLine(e.Data) : End SyncLock
                                                               End Sub
                     AddHandler p.OutputDataReceived, collect
                     AddHandler p.ErrorDataReceived, collect
@@ -48,8 +47,7 @@ Namespace Stubs.Office
                     p.BeginOutputReadLine()
                     p.BeginErrorReadLine()
                     If Not p.WaitForExit(TimeoutSeconds * 1000) Then
-                        KillProfileProcesses(m_profile)
-                        Try : p.Kill() : Catch : End Try
+                        KillProfileProcesses()
                         DeleteFolder(outDir)
                         Throw New TimeoutException(String.Format("soffice did not convert {0} within {1} s.", Path.GetFileName(inputFile), TimeoutSeconds))
                     End If
@@ -64,10 +62,9 @@ Namespace Stubs.Office
             Return outFiles(0)
         End Function
 
-        ''' <summary>Converts a file held in memory (written with the extension ext) and returns the output's bytes.</summary>
+        ''' <summary>Converts data (written to a file with extension ext) and returns the output's bytes.</summary>
         Friend Function ConvertBytes(data As Byte(), ext As String, targetFormat As String, Optional infilter As String = Nothing) As Byte()
-            Dim inDir = Path.Combine(Path.GetTempPath(), "soffice-in-" & Guid.NewGuid().ToString("N"))
-            Directory.CreateDirectory(inDir)
+            Dim inDir = NewTempFolder("soffice-in-")
             Try
                 Dim inFile = Path.Combine(inDir, "document" & ext)
                 File.WriteAllBytes(inFile, data)
@@ -82,6 +79,10 @@ Namespace Stubs.Office
             End Try
         End Function
 
+        Private Function NewTempFolder(prefix As String) As String
+            Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), prefix & Guid.NewGuid().ToString("N"))).FullName
+        End Function
+
         Private Function Quote(s As String) As String
             Return """" & s.Replace("""", "\""") & """"
         End Function
@@ -93,14 +94,16 @@ Namespace Stubs.Office
             End Try
         End Sub
 
-        ' The soffice wrapper starts soffice.bin as a child; on a timeout every process started
-        ' with this process's private profile is ended.
-        Private Sub KillProfileProcesses(profile As String)
+        ' soffice runs soffice.bin as a child: end every process started with this profile.
+        Private Sub KillProfileProcesses()
             For Each d In Directory.GetDirectories("/proc")
                 Dim pid As Integer
-                If Not Integer.TryParse(Path.GetFileName(d), pid) Then Continue For
                 Try
-                    If File.ReadAllText(Path.Combine(d, "cmdline")).Contains(profile & vbNullChar) Then Process.GetProcessById(pid).Kill()
+                    If Integer.TryParse(Path.GetFileName(d), pid) AndAlso File.ReadAllText(d & "/cmdline").Contains(m_profile & vbNullChar) Then
+                        Dim pr = Process.GetProcessById(pid)
+                        pr.Kill()
+                        pr.WaitForExit(5000)
+                    End If
                 Catch
                 End Try
             Next
@@ -117,22 +120,17 @@ Namespace Stubs.Office
     End Class
 
     Friend Module OfficeFile
-        Friend Const DamagedMessage As String = "The file is damaged or is not a valid document."
 
         Friend Function Damaged(inner As Exception) As Exception
-            Return New InvalidDataException(DamagedMessage, inner)
+            Return New InvalidDataException("The file is damaged or is not a valid document.", inner)
         End Function
 
-        Friend Function PasswordMissing() As Exception
-            Return New PasswordException("The document is password protected: a password is required to open it.")
+        Friend Function PasswordError(password As String, Optional message As String = "The password is incorrect.") As Exception
+            Return New PasswordException(If(String.IsNullOrEmpty(password), "The document is password protected: a password is required to open it.", message))
         End Function
 
         Friend Function StartsWith(data As Byte(), ParamArray head As Byte()) As Boolean
-            If data.Length < head.Length Then Return False
-            For i = 0 To head.Length - 1
-                If data(i) <> head(i) Then Return False
-            Next
-            Return True
+            Return data.Length >= head.Length AndAlso head.Select(Function(b, i) data(i) = b).All(Function(x) x)
         End Function
 
         Friend Function IsZip(data As Byte()) As Boolean
@@ -144,90 +142,85 @@ Namespace Stubs.Office
         End Function
 
         Friend Function ReadAll(stream As Stream) As Byte()
-            If stream.CanSeek Then stream.Position = 0
             Using ms As New MemoryStream()
                 stream.CopyTo(ms)
                 Return ms.ToArray()
             End Using
         End Function
 
+        Friend Function Ole(data As Byte()) As NPOI.POIFS.FileSystem.POIFSFileSystem
+            Return New NPOI.POIFS.FileSystem.POIFSFileSystem(New MemoryStream(data))
+        End Function
+
         ''' <summary>
-        ''' Opens an Office Open XML package kept encrypted in an OLE file (as Office writes a
-        ''' password-protected .docx/.pptx/.xlsx) with NPOI; any other data comes back unchanged.
+        ''' Decrypts (NPOI) an Office Open XML package that Office kept encrypted in an OLE file, as
+        ''' it does with a password; any other data comes back unchanged.
         ''' </summary>
         Friend Function Decrypt(data As Byte(), password As String) As Byte()
             If Not IsOle(data) Then Return data
-            Dim fs As New NPOI.POIFS.FileSystem.POIFSFileSystem(New MemoryStream(data))
+            Dim fs = Ole(data)
             If Not fs.Root.HasEntry("EncryptionInfo") Then Return data
-            If String.IsNullOrEmpty(password) Then Throw PasswordMissing()
+            If String.IsNullOrEmpty(password) Then Throw PasswordError(password)
+            ' NPOI looks the agile builder up among loaded assemblies: load NPOI.OOXML first.
+            Dim ooxml = GetType(NPOI.POIFS.Crypt.Agile.AgileEncryptionInfoBuilder).Assembly
             Dim dec = NPOI.POIFS.Crypt.Decryptor.GetInstance(New NPOI.POIFS.Crypt.EncryptionInfo(fs))
-            If Not dec.VerifyPassword(password) Then Throw New PasswordException("The password is incorrect.")
+            If Not dec.VerifyPassword(password) Then Throw PasswordError(password)
             Return ReadAll(dec.GetDataStream(fs))
         End Function
 
         Friend Sub AddProp(list As List(Of KeyValuePair(Of String, Object)), name As String, value As Object)
-            If value Is Nothing OrElse TypeOf value Is String AndAlso String.IsNullOrEmpty(CStr(value)) Then Return
-            If list.Any(Function(kv) kv.Key = name) Then Return
-            list.Add(New KeyValuePair(Of String, Object)(name, value))
+            If value Is Nothing OrElse TypeOf value Is String AndAlso CStr(value) = "" Then Return
+            If TypeOf value Is DateTime AndAlso CDate(value).Year <= 1601 Then Return ' unset OLE date
+            If Not list.Any(Function(kv) kv.Key = name) Then list.Add(New KeyValuePair(Of String, Object)(name, value))
         End Sub
 
-        ''' <summary>Core and extended properties of an Office Open XML package (only those it has).</summary>
+        ''' <summary>Properties an Office Open XML package has (core and extended).</summary>
         Friend Function PackageProps(pkg As DocumentFormat.OpenXml.Packaging.OpenXmlPackage,
                                      ext As DocumentFormat.OpenXml.Packaging.ExtendedFilePropertiesPart) As List(Of KeyValuePair(Of String, Object))
             Dim r As New List(Of KeyValuePair(Of String, Object))
-            Dim core = pkg.PackageProperties
-            AddProp(r, "Title", core.Title)
-            AddProp(r, "Subject", core.Subject)
-            AddProp(r, "Author", core.Creator)
-            AddProp(r, "Keywords", core.Keywords)
-            AddProp(r, "Comments", core.Description)
-            AddProp(r, "Category", core.Category)
-            AddProp(r, "ContentStatus", core.ContentStatus)
-            AddProp(r, "LastSavedBy", core.LastModifiedBy)
-            AddProp(r, "RevisionNumber", core.Revision)
-            AddProp(r, "CreatedTime", core.Created)
-            AddProp(r, "LastSavedTime", core.Modified)
-            AddProp(r, "LastPrinted", core.LastPrinted)
+            With pkg.PackageProperties
+                For Each kv In {"Title", .Title, "Subject", .Subject, "Author", .Creator, "Keywords", .Keywords,
+                                "Comments", .Description, "Category", .Category, "ContentStatus", .ContentStatus,
+                                "LastSavedBy", .LastModifiedBy, "CreatedTime", .Created, "LastSavedTime", .Modified, "LastPrinted", .LastPrinted}.Pairs()
+                    AddProp(r, kv.Key, kv.Value)
+                Next
+            End With
             Dim x = If(ext Is Nothing, Nothing, ext.Properties)
             If x IsNot Nothing Then
-                If x.Company IsNot Nothing Then AddProp(r, "Company", x.Company.Text)
                 If x.Manager IsNot Nothing Then AddProp(r, "Manager", x.Manager.Text)
+                If x.Company IsNot Nothing Then AddProp(r, "Company", x.Company.Text)
                 If x.PresentationFormat IsNot Nothing Then AddProp(r, "PresentationFormat", x.PresentationFormat.Text)
-                If x.Application IsNot Nothing Then AddProp(r, "NameOfApplication", x.Application.Text)
             End If
             Return r
         End Function
 
         ''' <summary>Properties of an OLE (97-2003) file from its summary information streams.</summary>
-        Friend Function OleProps(si As NPOI.HPSF.SummaryInformation, dsi As NPOI.HPSF.DocumentSummaryInformation) As List(Of KeyValuePair(Of String, Object))
+        Friend Function OleProps(fs As NPOI.POIFS.FileSystem.POIFSFileSystem) As List(Of KeyValuePair(Of String, Object))
             Dim r As New List(Of KeyValuePair(Of String, Object))
+            Dim si = TryCast(PropertySet(fs, NPOI.HPSF.SummaryInformation.DEFAULT_STREAM_NAME), NPOI.HPSF.SummaryInformation)
+            Dim dsi = TryCast(PropertySet(fs, NPOI.HPSF.DocumentSummaryInformation.DEFAULT_STREAM_NAME), NPOI.HPSF.DocumentSummaryInformation)
             If si IsNot Nothing Then
-                AddProp(r, "Title", si.Title)
-                AddProp(r, "Subject", si.Subject)
-                AddProp(r, "Author", si.Author)
-                AddProp(r, "Keywords", si.Keywords)
-                AddProp(r, "Comments", si.Comments)
-                AddProp(r, "LastSavedBy", si.LastAuthor)
-                AddProp(r, "RevisionNumber", si.RevNumber)
-                AddProp(r, "CreatedTime", si.CreateDateTime)
-                AddProp(r, "LastSavedTime", si.LastSaveDateTime)
-                AddProp(r, "LastPrinted", si.LastPrinted)
-                AddProp(r, "NameOfApplication", si.ApplicationName)
+                For Each kv In {"Title", si.Title, "Subject", si.Subject, "Author", si.Author, "Keywords", si.Keywords, "Comments", si.Comments,
+                                "LastSavedBy", si.LastAuthor, "CreatedTime", si.CreateDateTime, "LastSavedTime", si.LastSaveDateTime, "LastPrinted", si.LastPrinted}.Pairs()
+                    AddProp(r, kv.Key, kv.Value)
+                Next
             End If
             If dsi IsNot Nothing Then
-                AddProp(r, "Category", dsi.Category)
-                AddProp(r, "Company", dsi.Company)
-                AddProp(r, "Manager", dsi.Manager)
-                AddProp(r, "PresentationFormat", dsi.PresentationFormat)
+                For Each kv In {"Category", dsi.Category, "Manager", dsi.Manager, "Company", dsi.Company, "PresentationFormat", dsi.PresentationFormat}.Pairs()
+                    AddProp(r, kv.Key, kv.Value)
+                Next
             End If
             Return r
         End Function
 
-        ''' <summary>Reads a property set stream of an OLE file; Nothing when it is missing or unreadable.</summary>
-        Friend Function OlePropertySet(fs As NPOI.POIFS.FileSystem.POIFSFileSystem, name As String) As Object
+        <Runtime.CompilerServices.Extension>
+        Private Function Pairs(flat As Object()) As IEnumerable(Of KeyValuePair(Of String, Object))
+            Return Enumerable.Range(0, flat.Length \ 2).Select(Function(i) New KeyValuePair(Of String, Object)(CStr(flat(2 * i)), flat(2 * i + 1)))
+        End Function
+
+        Private Function PropertySet(fs As NPOI.POIFS.FileSystem.POIFSFileSystem, name As String) As Object
             Try
-                If Not fs.Root.HasEntry(name) Then Return Nothing
-                Return NPOI.HPSF.PropertySetFactory.Create(fs.Root, name)
+                Return If(fs.Root.HasEntry(name), NPOI.HPSF.PropertySetFactory.Create(fs.Root, name), Nothing)
             Catch
                 Return Nothing
             End Try
@@ -237,18 +230,16 @@ Namespace Stubs.Office
             Return PdfReader.Open(New MemoryStream(data), PdfDocumentOpenMode.Import)
         End Function
 
-        ''' <summary>Writes the given pages (from documents opened with OpenPdf) as a new PDF.</summary>
+        ''' <summary>Writes pages of documents opened with OpenPdf as a new PDF.</summary>
         Friend Function SavePdf(pages As IEnumerable(Of PdfPage), Optional version As Integer = 0, Optional compress As Boolean = True) As Byte()
-            Using doc As New PdfDocument()
+            Using doc As New PdfDocument(), ms As New MemoryStream()
                 If version > 0 Then doc.Version = version
                 doc.Options.CompressContentStreams = compress
                 For Each pg In pages
                     doc.AddPage(pg)
                 Next
-                Using ms As New MemoryStream()
-                    doc.Save(ms, False)
-                    Return ms.ToArray()
-                End Using
+                doc.Save(ms, False)
+                Return ms.ToArray()
             End Using
         End Function
 
