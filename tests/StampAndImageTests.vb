@@ -99,9 +99,18 @@ Public Class StampAndImageTests
     <Fact>
     Public Sub EditPdfStampsTheContentOnItsPage()
         Dim dir = NewWorkDir("three-pages.pdf")
-        Dim result = RunJob(dir, "edit-pdf", {"three-pages.pdf"}, New With {.pages = {New With {.range = "2", .content = "<p>Hello</p>"}}})
+        Dim box = "<div style=""position:absolute;left:397px;top:561px;width:100px;height:100px;background:#ff0000""></div>"
+        Dim result = RunJob(dir, "edit-pdf", {"three-pages.pdf"}, New With {.pages = {New With {.range = "2", .content = box}}})
         Assert.Equal(EnumState.Success, result.State)
         Assert.Equal({0, 1, 0}, Pages(OutputFiles(result).Single()).Select(Function(p) p.Drawn))
+        ' One CSS pixel is one page pixel at 96 dpi: the box lands 100 x 100 at 397,561.
+        Diagnostics.Process.Start(New Diagnostics.ProcessStartInfo("pdftoppm", $"-r 96 -f 2 -l 2 -png ""{OutputFiles(result).Single()}"" ""{Path.Combine(dir, "p")}""") With {.UseShellExecute = False}).WaitForExit()
+        Using bmp As New Bitmap(Directory.GetFiles(dir, "p*.png").Single())
+            Dim red = (From x In Enumerable.Range(0, bmp.Width) From y In Enumerable.Range(0, bmp.Height) Let c = bmp.GetPixel(x, y)
+                       Where c.R > 200 AndAlso c.G < 80 AndAlso c.B < 80 Select New Point(x, y)).ToArray()
+            Dim found = {red.Min(Function(p) p.X), red.Min(Function(p) p.Y), red.Max(Function(p) p.X) + 1, red.Max(Function(p) p.Y) + 1}
+            Assert.True(found.Zip({397, 561, 497, 661}, Function(a, b) Math.Abs(a - b) <= 4).All(Function(ok) ok), String.Join(",", found))
+        End Using
     End Sub
 
     <Fact>
