@@ -107,10 +107,13 @@ Public Class PdfPageJobsTests
     <InlineData("aspose")>
     <InlineData("cpdf")>
     Public Sub CompressWritesAValidPdfWithTheChosenEngine(engine As String)
-        Dim dir = NewWorkDir("three-pages.pdf")
+        Dim dir = NewWorkDir("three-pages.pdf", "photo.pdf")
         Dim result = RunJob(dir, "compress-pdf", {"three-pages.pdf"}, New With {.processer = engine})
         Assert.Equal(EnumState.Success, result.State)
         Assert.Equal(3, PdfPageTexts(OutputFiles(result).Single()).Length)
+        ' photo.pdf as ImageMagick writes it: /Filter [/DCTDecode], /ColorSpace 10 0 R.
+        Dim photo = OutputFiles(RunJob(dir, "compress-pdf", {"photo.pdf"}, New Dictionary(Of String, String) From {{"processer", engine}, {"image-quality", "40"}})).Single()
+        Assert.True(New IO.FileInfo(photo).Length < New IO.FileInfo(Path.Combine(dir, "photo.pdf")).Length, $"{New IO.FileInfo(photo).Length} bytes")
     End Sub
 
     <Fact>

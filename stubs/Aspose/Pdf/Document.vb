@@ -112,9 +112,11 @@ Namespace Aspose.Pdf
         Friend Function PlainBytes() As Byte()
             If _bytes Is Nothing Then
                 Compress(_doc, OptimizeSize)
+                ' Optimised, no page gets the transparency group PDFsharp adds on writing.
+                If OptimizeSize Then _doc.Options.ColorMode = PdfColorMode.Undefined
                 Dim ms As New MemoryStream()
                 _doc.Save(ms, False)
-                _bytes = ms.ToArray()
+                _bytes = If(OptimizeSize, WithoutMetadata(ms.ToArray(), _doc), ms.ToArray())
                 _doc = Nothing
             End If
             Return _bytes
@@ -167,8 +169,10 @@ Namespace Aspose.Pdf
             For Each p As PdfPage In d.Pages
                 maxPx = Math.Max(maxPx, Math.Max(p.MediaBox.Width, p.MediaBox.Height) / 72 * options.ImageCompressionOptions.MaxResolution)
             Next
+            ' Soft masks stay as they are: their colour space must stay DeviceGray.
+            Dim masks = d.Internals.GetAllObjects().OfType(Of PdfDictionary)().Select(Function(x) x.Elements.GetObject("/SMask")).ToList()
             For Each dict In d.Internals.GetAllObjects().OfType(Of PdfDictionary)()
-                If options.ImageCompressionOptions.CompressImages AndAlso dict.Stream IsNot Nothing AndAlso $"{dict.Elements("/Subtype")}" = "/Image" AndAlso $"{dict.Elements("/Filter")}" = "/DCTDecode" Then
+                If options.ImageCompressionOptions.CompressImages AndAlso dict.Stream IsNot Nothing AndAlso $"{dict.Elements("/Subtype")}" = "/Image" AndAlso Not masks.Contains(dict) Then
                     Optimization.ImageCompressionOptions.Shrink(dict, options.ImageCompressionOptions, maxPx)
                 End If
             Next
@@ -198,6 +202,25 @@ Namespace Aspose.Pdf
                 End Try
             Next
         End Sub
+
+        ' PDFsharp writes an XMP metadata stream of its own as the last object, just before the xref
+        ' table: left out here, the catalog's reference blanked and the table one entry shorter.
+        Private Shared Function WithoutMetadata(b As Byte(), d As PdfDocument) As Byte()
+            Dim latin1 = System.Text.Encoding.GetEncoding(28591), s = latin1.GetString(b)
+            Dim meta = d.Internals.Catalog.Elements.GetReference("/Metadata")
+            Dim m = System.Text.RegularExpressions.Regex.Match(s, "startxref\s+(\d+)\s+%%EOF\s*$")
+            If meta Is Nothing OrElse Not m.Success Then Return b
+            Dim x = CInt(m.Groups(1).Value), n = meta.ObjectNumber
+            Dim h = System.Text.RegularExpressions.Regex.Match(s.Substring(x), "^xref\s+0 (\d+)\s+")
+            If Not h.Success OrElse CInt(h.Groups(1).Value) <> n + 1 Then Return b
+            Dim entry = Function(i As Integer) CInt(s.Substring(x + h.Length + 20 * i, 10))
+            Dim at = entry(n), key = $"/Metadata {n} 0 R", k = s.IndexOf(key, entry(d.Internals.Catalog.Reference.ObjectNumber))
+            If Not s.Substring(at).StartsWith($"{n} 0 obj") OrElse k < 0 OrElse k > at Then Return b
+            Dim trailer = s.Substring(x + h.Length + 20 * (n + 1)).Replace($"/Size {n + 1}", $"/Size {n}")
+            trailer = trailer.Substring(0, trailer.LastIndexOf("startxref")) & $"startxref{vbLf}{at}{vbLf}%%EOF{vbLf}"
+            Return latin1.GetBytes(s.Substring(0, k) & Space(key.Length) & s.Substring(k + key.Length, at - k - key.Length) &
+                $"xref{vbLf}0 {n}{vbLf}" & s.Substring(x + h.Length, 20 * n) & trailer)
+        End Function
 
         Private Shared Function Zlib(data As Byte()) As Byte()
             Dim ms As New MemoryStream()

@@ -191,8 +191,8 @@ Namespace Aspose.Pdf.Optimization
         Public ReadOnly Property ImageCompressionOptions As New ImageCompressionOptions()
     End Class
 
-    ' JPEG images in RGB or grey are re-encoded at ImageQuality (1..100); with ResizeImages they
-    ' are scaled down to MaxResolution dpi measured against the largest page side.
+    ' 8-bit RGB or grey images, JPEG or Flate, are re-encoded as JPEG at ImageQuality (1..100); with
+    ' ResizeImages they are scaled down to MaxResolution dpi measured against the largest page side.
     Public Class ImageCompressionOptions
         Public Property CompressImages As Boolean
         Public Property ImageQuality As Integer = 100
@@ -200,10 +200,12 @@ Namespace Aspose.Pdf.Optimization
         Public Property MaxResolution As Integer = 300
 
         Friend Shared Sub Shrink(img As PdfDictionary, o As ImageCompressionOptions, maxPx As Double)
-            Dim cs = $"{img.Elements("/ColorSpace")}"
-            If (cs <> "/DeviceRGB" AndAlso cs <> "/DeviceGray") OrElse img.Elements.ContainsKey("/Decode") Then Return
+            Dim filter = Resolve(img.Elements("/Filter")), cs = $"{Resolve(img.Elements("/ColorSpace"))}"
+            If TypeOf filter Is PdfArray AndAlso DirectCast(filter, PdfArray).Elements.Count = 1 Then filter = Resolve(DirectCast(filter, PdfArray).Elements(0))
+            Dim n = If(cs = "/DeviceRGB", 3, If(cs = "/DeviceGray", 1, 0))
+            If n = 0 OrElse img.Elements.GetInteger("/BitsPerComponent") <> 8 OrElse img.Elements.ContainsKey("/Decode") OrElse ($"{filter}" <> "/DCTDecode" AndAlso $"{filter}" <> "/FlateDecode") Then Return
             Try
-                Using src As New Bitmap(New MemoryStream(img.Stream.Value))
+                Using src = If($"{filter}" = "/DCTDecode", New Bitmap(New MemoryStream(img.Stream.Value)), FromSamples(img.Stream.UnfilteredValue, img.Elements.GetInteger("/Width"), img.Elements.GetInteger("/Height"), n))
                     Dim k = If(o.ResizeImages AndAlso maxPx > 0, Math.Min(1, maxPx / Math.Max(src.Width, src.Height)), 1)
                     Dim w = Math.Max(1, CInt(src.Width * k)), h = Math.Max(1, CInt(src.Height * k))
                     Using bmp As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb), g = Graphics.FromImage(bmp)
@@ -220,6 +222,7 @@ Namespace Aspose.Pdf.Optimization
                         img.Elements.SetInteger("/Height", h)
                         img.Elements.SetInteger("/BitsPerComponent", 8)
                         img.Elements.SetName("/ColorSpace", "/DeviceRGB")
+                        img.Elements.SetName("/Filter", "/DCTDecode")
                         img.Elements.Remove("/DecodeParms")
                     End Using
                 End Using
@@ -227,6 +230,26 @@ Namespace Aspose.Pdf.Optimization
                 ' An image System.Drawing cannot read stays as it is.
             End Try
         End Sub
+
+        Private Shared Function Resolve(item As PdfItem) As PdfItem
+            Return If(TypeOf item Is PdfSharp.Pdf.Advanced.PdfReference, DirectCast(item, PdfSharp.Pdf.Advanced.PdfReference).Value, item)
+        End Function
+
+        ' A w x h bitmap from 8-bit samples, n (1 or 3) to a pixel, row after row.
+        Private Shared Function FromSamples(data As Byte(), w As Integer, h As Integer, n As Integer) As Bitmap
+            If data.Length <> w * h * n Then Throw New InvalidDataException("The image data does not fit its size")
+            Dim bmp As New Bitmap(w, h, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
+            Dim bits = bmp.LockBits(New System.Drawing.Rectangle(0, 0, w, h), System.Drawing.Imaging.ImageLockMode.WriteOnly, bmp.PixelFormat)
+            Dim row(bits.Stride - 1) As Byte
+            For y = 0 To h - 1
+                For i = 0 To w * 3 - 1
+                    row(i) = data((y * w + i \ 3) * n + If(n = 3, 2 - i Mod 3, 0)) ' GDI+ keeps blue, green, red
+                Next
+                Runtime.InteropServices.Marshal.Copy(row, 0, IntPtr.Add(bits.Scan0, y * bits.Stride), row.Length)
+            Next
+            bmp.UnlockBits(bits)
+            Return bmp
+        End Function
     End Class
 
 End Namespace
