@@ -95,6 +95,7 @@ Public Class HeicHelper
                     ' The full-size image is disposed; only the 320x240 copy is returned.
                     Dim tmpImage = Utils.ResizeImage(image, True, 320, 240, Drawing.Color.Transparent)
                     image.Dispose()
+                    Utils.DeleteDirectory(tempDir)
                     Return tmpImage
                 End If
             End If

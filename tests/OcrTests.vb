@@ -45,12 +45,15 @@ Public Class OcrTests
         Assert.Contains(Text.Replace(" ", ""), String.Concat(PdfPageTexts(pdf)).Replace(" ", ""))
     End Sub
 
-    <Fact>
-    Public Sub AServiceErrorFailsTheJobWithItsMessage()
+    <Theory>
+    <InlineData("docx")>
+    <InlineData("txt")>
+    Public Sub AServiceErrorFailsTheJobWithItsMessage(outputFormat As String)
         Dim dir = ScanDir()
         server.FailNextTask("Image is too dark")
-        Dim result = RunJob(dir, "ocr", {"scan.png"}, Format("docx"))
+        Dim result = RunJob(dir, "ocr", {"scan.png"}, Format(outputFormat))
         Assert.Equal(EnumState.Failed, result.State)
         Assert.Equal("Image is too dark", result.Exception?.Message)
+        Assert.Empty(result.OutputFiles)
     End Sub
 End Class

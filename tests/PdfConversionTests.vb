@@ -43,11 +43,14 @@ Public Class PdfConversionTests
         Assert.Contains(">Bravo page two<", html)
     End Sub
 
-    <Fact>
-    Public Sub PdfToImageRendersOnlyTheRangesPagesAtTheQualitysResolution()
-        Dim file = Convert("pdf-to-image", "two-pages.pdf", New Dictionary(Of String, String) From {{"format", "png"}, {"image-quality", "0"}}, "2").Single()
-        Assert.Equal("two-pages-0002.png", Path.GetFileName(file))
+    <Theory>
+    <InlineData("png")>
+    <InlineData("tiff")>
+    Public Sub PdfToImageRendersOnlyTheRangesPagesAtTheQualitysResolution(format As String)
+        Dim file = Convert("pdf-to-image", "two-pages.pdf", New Dictionary(Of String, String) From {{"format", format}, {"image-quality", "0"}}, "2").Single()
+        Assert.Equal($"two-pages-0002.{format}", Path.GetFileName(file))
         Using img = Drawing.Image.FromFile(file)
+            Assert.Equal(If(format = "png", Drawing.Imaging.ImageFormat.Png, Drawing.Imaging.ImageFormat.Tiff).Guid, img.RawFormat.Guid)
             Assert.Equal({340, 440}, {img.Width, img.Height}) ' a Letter page at 40 dpi
         End Using
     End Sub

@@ -117,6 +117,15 @@ Public Class PdfPageJobsTests
     End Sub
 
     <Fact>
+    Public Sub CpdfSqueezesAProtectedPdfWithItsPassword()
+        Dim dir = NewWorkDir("two-pages.pdf")
+        Dim protectedFile = OutputFiles(RunJob(dir, "protect-pdf", {"two-pages.pdf"}, New With {.password = "x"})).Single()
+        Dim squeezed = Path.Combine(dir, "squeezed.pdf")
+        Assert.True(Processors.CPdf.Squeezing(protectedFile, "x", squeezed))
+        Assert.Contains("Alpha page one", PdfPageTexts(squeezed, "x")(0))
+    End Sub
+
+    <Fact>
     Public Sub UnknownFunctionAndUnreadableTaskFile()
         Dim dir = NewWorkDir("two-pages.pdf")
         Assert.Equal(EnumState.InvalidAction, RunJob(dir, "excel-to-pdf", {"two-pages.pdf"}).State)

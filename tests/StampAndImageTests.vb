@@ -91,6 +91,9 @@ Public Class StampAndImageTests
         Dim placed = Pages(OutputFiles(RunJob(dir, "sign-pdf", {"two-pages.pdf"}, New With {.file = Path.Combine(dir, "sig.png"), .position = "100,200", .size = "816x1056", .range = "2"})).Single())
         Assert.Empty(placed(0).Images)
         Assert.Equal({75.0, 792.0 - 150}, {Math.Round(placed(1).Images.Single().Left), Math.Round(placed(1).Images.Single().Top)})
+        ' Without a size, y counts down from the top of the document's page.
+        Dim unsized = Pages(OutputFiles(RunJob(dir, "sign-pdf", {"two-pages.pdf"}, New With {.file = Path.Combine(dir, "sig.png"), .position = "100,200", .range = "1"})).Single())
+        Assert.Equal({75.0, 792.0 - 150}, {Math.Round(unsized(0).Images.Single().Left), Math.Round(unsized(0).Images.Single().Top)})
         Dim missing = RunJob(dir, "sign-pdf", {"two-pages.pdf"}, New With {.file = Path.Combine(dir, "none.png")})
         Assert.Equal(EnumState.Success, missing.State)
         Assert.All(Pages(OutputFiles(missing).Single()), Sub(p) Assert.Empty(p.Images))

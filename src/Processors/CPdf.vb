@@ -33,7 +33,9 @@ Namespace Processors
         End Function
 
         Public Shared Function Squeezing(ByVal inputFile As String, ByVal password As String, ByVal outputFile As String) As Boolean
-            Dim args As String = String.Format("-compress ""{0}"" AND -squeeze -o ""{1}""", inputFile, outputFile)
+            ' An encrypted input is opened with its password, given after the file name.
+            Dim pwd As String = If(String.IsNullOrEmpty(password), "", String.Format(" owner=""{0}""", EscapeArg(password)))
+            Dim args As String = String.Format("-compress ""{0}""{2} AND -squeeze -o ""{1}""", inputFile, outputFile, pwd)
             Return ExitSuccess(EasyProcess.RunProcess(ExecFile, args, 1800))
         End Function
 

@@ -120,7 +120,7 @@ Public Class CloudPDFConvert
     End Sub
 
     Private Function HttpGet(urlPart As String) As Zenvitor.CommUtilities.EasyHttp.HttpResult
-        Return Zenvitor.CommUtilities.EasyHttp.Get($"{API_BASE_URL}{urlPart}?from=client", Me.m_http_headers)
+        Return Zenvitor.CommUtilities.EasyHttp.Get($"{API_BASE_URL}{urlPart}{If(urlPart.Contains("?"), "&", "?")}from=client", Me.m_http_headers)
     End Function
     Private Function HttpPost(urlPart As String, postData As Dictionary(Of Object, Object)) As Zenvitor.CommUtilities.EasyHttp.HttpResult
         Dim url = $"{API_BASE_URL}{urlPart}?from=client"
@@ -300,15 +300,19 @@ Public Class CloudPDFConvert
                         Dim authObj = GetAuthentication(inputFile)
                         If Not authObj Is Nothing Then
                             UploadFile(inputFile, authObj, Sub(s, e)
-                                                               dictResponse(inputFile) = Tuple.Create(e.ProgressPercentage, dictResponse(inputFile).Item2)
-                                                               CallbackProgress(Steps.Uploading, dictResponse.Sum(Function(kv) kv.Value.Item1) / options.InputFiles.Length)
+                                                               SyncLock dictResponse
+                                                                   dictResponse(inputFile) = Tuple.Create(e.ProgressPercentage, dictResponse(inputFile).Item2)
+                                                                   CallbackProgress(Steps.Uploading, dictResponse.Sum(Function(kv) kv.Value.Item1) / options.InputFiles.Length)
+                                                               End SyncLock
                                                            End Sub, Sub(s, e)
                                                                         DD($"UploadFile.completedDelegate: {e.Response}")
                                                                         If Not e.Error Is Nothing Then
                                                                             processResult.State = EnumState.Failed
                                                                             processResult.Exception = e.Error
                                                                         Else
-                                                                            dictResponse(inputFile) = Tuple.Create(dictResponse(inputFile).Item1, e.Response)
+                                                                            SyncLock dictResponse
+                                                                                dictResponse(inputFile) = Tuple.Create(dictResponse(inputFile).Item1, e.Response)
+                                                                            End SyncLock
                                                                         End If
                                                                         Try
                                                                             Dim track_kvs = New Dictionary(Of String, String) From {

@@ -97,24 +97,25 @@ Namespace Processors
             Try
                 ' The document is decrypted before optimizing, so the saved output carries no
                 ' encryption.
-                Dim doc As Pdf.Document = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword)
-                doc.Decrypt()
-                Dim opts As New OptimizationOptions
-                opts.LinkDuplcateStreams = True
-                opts.RemoveUnusedObjects = True
-                opts.RemoveUnusedStreams = True
-                opts.RemovePrivateInfo = True
-                opts.AllowReusePageContent = True
-                opts.ImageCompressionOptions.CompressImages = True
-                ' ImageQuality is clamped to 1..100.
-                opts.ImageCompressionOptions.ImageQuality = options.ImageQuality
-                opts.ImageCompressionOptions.ResizeImages = True
-                ' The resolution cap is taken from the page width via CInt, so a width of 595.3
-                ' gives 595.
-                opts.ImageCompressionOptions.MaxResolution = CInt(doc.PageInfo.Width)
-                doc.OptimizeResources(opts)
-                options.OutputFile = options.GetOutputFile
-                doc.Save(options.OutputFile)
+                Using doc As Pdf.Document = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword)
+                    doc.Decrypt()
+                    Dim opts As New OptimizationOptions
+                    opts.LinkDuplcateStreams = True
+                    opts.RemoveUnusedObjects = True
+                    opts.RemoveUnusedStreams = True
+                    opts.RemovePrivateInfo = True
+                    opts.AllowReusePageContent = True
+                    opts.ImageCompressionOptions.CompressImages = True
+                    ' ImageQuality is clamped to 1..100.
+                    opts.ImageCompressionOptions.ImageQuality = options.ImageQuality
+                    opts.ImageCompressionOptions.ResizeImages = True
+                    ' The resolution cap is taken from the page width via CInt, so a width of 595.3
+                    ' gives 595.
+                    opts.ImageCompressionOptions.MaxResolution = CInt(doc.PageInfo.Width)
+                    doc.OptimizeResources(opts)
+                    options.OutputFile = options.GetOutputFile
+                    doc.Save(options.OutputFile)
+                End Using
                 result.State = EnumState.Success
             Catch ex As Exception
                 result.State = EnumState.Failed

@@ -63,6 +63,7 @@ Public Class EditPDF
                             .VerticalAlignment = Aspose.Pdf.VerticalAlignment.Top
                         End With
                         doc.Pages(editInfo.PageIndex).AddStamp(pageStamp)
+                        stampDoc.Dispose()
                     End If
 
                     Zenvitor.CommUtilities.Utils.DeleteFile(pdfPage)
@@ -136,7 +137,7 @@ Public Class EditPDF
                 For Each jpage As Newtonsoft.Json.Linq.JObject In pages
                     Dim pageContent As String = GetArg(jpage, "content", "")
                     Dim _range As String = GetArg(jpage, "range", "")
-                    If IsNumeric(_range) AndAlso Integer.Parse(_range) > 0 Then
+                    If IsNumeric(_range) AndAlso CInt(_range) > 0 Then
                         result.Add(New EditInfo With {.Content = pageContent, .PageIndex = CInt(_range)})
                     End If
                 Next

@@ -84,9 +84,6 @@ Namespace Processors
                 cur = (progressStep / options.InputFiles.Count() * 100 * 0.9)
 
                 Dim fileName As String = imageFile.FileName
-                ' The new page is the last one, so later code reaches it through Pages.Count,
-                ' since Aspose numbers pages from 1.
-                doc.Pages.Add()
                 ' HEIC and HEIF files are first converted to JPEG in the temp folder. If that
                 ' fails, the original path is kept for loading.
                 If fileName.EndsWith(".heic", StringComparison.OrdinalIgnoreCase) OrElse _
@@ -118,6 +115,10 @@ Namespace Processors
                         End Using
                     End Using
 
+                    ' The page is added once the image is ready, so a failed image adds no blank
+                    ' page. The new page is the last one, so later code reaches it through
+                    ' Pages.Count, since Aspose numbers pages from 1.
+                    doc.Pages.Add()
                     Dim imgAsposePdfImage = New Aspose.Pdf.Image With {.ImageStream = imageStream, .HorizontalAlignment = Aspose.Pdf.HorizontalAlignment.Center, .VerticalAlignment = Aspose.Pdf.VerticalAlignment.Center}
                     With doc.Pages.Item(doc.Pages.Count)
                         .PageInfo.Width = doc.PageInfo.Width
@@ -136,6 +137,8 @@ Namespace Processors
                     End If
                     imageIndex += 1
                 Catch ex As Exception
+                    ' A Separate document whose image failed is released here.
+                    If outputFormat = enumOutputFormat.Separate Then doc.Dispose()
                 End Try
                 progressStep += 1
                 CallbackProgressDelegate(onProgressChangedDelegate, cur, 100)

@@ -71,6 +71,8 @@ Public Class MergePDF
         End If
 
         result.ConvertPriority = enumConvertPriority.Speed
+        ' The source documents stay open until the merged file is saved, then are released.
+        Dim merge_docs As New List(Of Aspose.Pdf.Document)
 
         ' Zero means no limit. The document for InputFile goes first, whatever its position in
         ' InputFiles, and the others follow in list order. Entries with the same name as InputFile
@@ -85,6 +87,7 @@ Public Class MergePDF
                 If m.FileName = options.InputFile Then
                 Else
                     Dim merge_doc As Aspose.Pdf.Document = GetAsposePdfDocument(m.FileName, m.Password)
+                    merge_docs.Add(merge_doc)
                     merge_doc.Decrypt()
                     doc.Pages.Add(merge_doc.Pages)
                 End If
@@ -97,6 +100,7 @@ Public Class MergePDF
             ' list order. With a limit of 3, inputs of 5 and 2 pages give 3 + 2 = 5 pages.
             For Each m As FileMetaInfo In options.InputFiles
                 Dim merge_doc As Aspose.Pdf.Document = GetAsposePdfDocument(m.FileName, m.Password)
+                merge_docs.Add(merge_doc)
                 merge_doc.Decrypt()
 
                 Dim pageIndex As Integer = 1
@@ -116,6 +120,7 @@ Public Class MergePDF
             doc.Save(options.OutputFile, SaveFormat.Pdf)
             doc.Dispose()
         End If
+        merge_docs.ForEach(Sub(d) d.Dispose())
 
         ' Failures in local merging propagate as exceptions, so reaching here means the save
         ' completed.

@@ -278,7 +278,7 @@ Namespace Processors
                             result.Status = enumTaskStatus.Unknown
                     End Select
                 Catch ex As Exception
-
+                    result.Error = ex
                 End Try
             End If
 
@@ -363,7 +363,7 @@ Namespace Processors
 
             If options.Processor = enumProcessor.OCRSDK_ABBYY Then
                 '上传文件
-                Dim uploadUrl As String = String.Format("{0}/processImage?exportFormat={1}&language={2}&pdfPassword={3}", m_serverUrl, options.OutputFormat, options.Languages, options.InputPassword)
+                Dim uploadUrl As String = String.Format("{0}/processImage?exportFormat={1}&language={2}&pdfPassword={3}", m_serverUrl, options.OutputFormat, options.Languages, Uri.EscapeDataString(options.InputPassword))
                 Dim header As EasyHttp.HttpHeaders = GetHttpAuthorizationHeader()
                 Dim uploadResult As TaskStatus = UploadFile(uploadUrl, header, options.InputFile, "upload", Nothing)
 
@@ -430,8 +430,11 @@ Namespace Processors
                 DD("Upload Result:")
                 DD(uploadResult)
 
-                If uploadResult.HttpResult IsNot Nothing Then
-                    Dim json As Object = Utils.GetJsonValueFromKey(Utils.ParseJson(uploadResult.HttpResult.Response), "ParsedResults")
+                If uploadResult.Error IsNot Nothing Then
+                    result.Exception = uploadResult.Error
+                ElseIf uploadResult.HttpResult IsNot Nothing Then
+                    Dim reply As JObject = Utils.ParseJson(uploadResult.HttpResult.Response)
+                    Dim json As Object = Utils.GetJsonValueFromKey(reply, "ParsedResults")
                     If TypeOf (json) Is Newtonsoft.Json.Linq.JArray Then
                         ' Each parsed result, typically one per page, becomes its own line. An
                         ' entry without ParsedText adds an empty line.
@@ -439,12 +442,16 @@ Namespace Processors
                             Dim t As Object = Utils.GetJsonValueFromKey(CType(item, Newtonsoft.Json.Linq.JObject), "ParsedText", "")
                             sb.AppendLine(t)
                         Next
+                    Else
+                        ' An error reply has no ParsedResults; its ErrorMessage is a list of texts.
+                        Dim message As Object = Utils.GetJsonValueFromKey(reply, "ErrorMessage")
+                        result.Exception = New Exception(If(TypeOf message Is JArray, String.Join(" ", CType(message, JArray).Values(Of String)()), If(CStr(message), uploadResult.HttpResult.Response)))
                     End If
                 End If
 
-                ' If the upload failed, sb is empty but the file is still written, so the
-                ' existence check below still reports Success.
-                Utils.WriteFile(options.OutputFile, sb.ToString())
+                ' If the upload or the service failed, no file is written, so the existence
+                ' check below reports Failed.
+                If result.Exception Is Nothing Then Utils.WriteFile(options.OutputFile, sb.ToString())
             End If
 
             result.InputOptions = options

@@ -91,9 +91,13 @@ Namespace Processors
             Dim rangeValue As Array = options.GetRangeList(targetPageCount).ToArray(GetType(Integer))
 
             'Save the file to pdf file
-            presentation.Save(options.OutputFile, rangeValue, Aspose.Slides.Export.SaveFormat.Pdf, pdfOptions)
-            ' The presentation is released before the output file is processed again.
-            presentation.Dispose()
+            Try
+                presentation.Save(options.OutputFile, rangeValue, Aspose.Slides.Export.SaveFormat.Pdf, pdfOptions)
+            Finally
+                ' The presentation is released before the output file is processed again, or when
+                ' the save fails.
+                presentation.Dispose()
+            End Try
             SaveAsposePdfFile(options.OutputFile, "")
 
             ' Success is set unconditionally, because any exception in the local path propagates

@@ -40,7 +40,7 @@ Namespace Processors
 
             Dim inputPassword = False
             ' When inputPassword comes back True, the returned file is treated as a temporary
-            ' copy. It is deleted on both the cloud success path and after the local save.
+            ' copy. It is deleted on both the cloud success path and after the local save, failed or not.
             Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "")
 
             processResult.ConvertPriority = options.ConvertPriority
@@ -70,20 +70,22 @@ Namespace Processors
             ' requested.
             processResult.ConvertPriority = enumConvertPriority.Speed
 
-            Using pdf = GetAsposePdfDocument(inputFile, options.InputPassword)
-                Dim aspose_options = New Aspose.Pdf.ExcelSaveOptions()
-                ' Only Xls selects XML Spreadsheet 2003; XlsX produces XLSX.
-                If options.OutputType = OutputType.Xls Then
-                    aspose_options.Format = Aspose.Pdf.ExcelSaveOptions.ExcelFormat.XMLSpreadSheet2003
-                Else
-                    aspose_options.Format = Aspose.Pdf.ExcelSaveOptions.ExcelFormat.XLSX
-                End If
-                pdf.Save(options.OutputFile, aspose_options)
-            End Using
-
-
-            ' Runs after the Using block, so the document is disposed before its file is deleted.
-            If inputPassword Then Utils.DeleteFile(inputFile)
+            Try
+                Using pdf = GetAsposePdfDocument(inputFile, options.InputPassword)
+                    Dim aspose_options = New Aspose.Pdf.ExcelSaveOptions()
+                    ' Only Xls selects XML Spreadsheet 2003; XlsX produces XLSX.
+                    If options.OutputType = OutputType.Xls Then
+                        aspose_options.Format = Aspose.Pdf.ExcelSaveOptions.ExcelFormat.XMLSpreadSheet2003
+                    Else
+                        aspose_options.Format = Aspose.Pdf.ExcelSaveOptions.ExcelFormat.XLSX
+                    End If
+                    pdf.Save(options.OutputFile, aspose_options)
+                End Using
+            Finally
+                ' Runs after the Using block, so the document is disposed before its file is deleted,
+                ' whether the conversion succeeded or failed.
+                If inputPassword Then Utils.DeleteFile(inputFile)
+            End Try
 
 
             ' An exception from the local save propagates and skips this line, so Success is set

@@ -38,7 +38,7 @@ Namespace Processors
 
             Dim inputPassword = False
             ' If inputPassword comes back True, inputFile is a temporary copy that is deleted on
-            ' every successful exit. The cloud then gets an empty password.
+            ' every exit, a failed local conversion too. The cloud then gets an empty password.
             Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "")
 
             processResult.ConvertPriority = options.ConvertPriority
@@ -65,25 +65,27 @@ Namespace Processors
             ' Marks the output as coming from the local conversion.
             processResult.ConvertPriority = enumConvertPriority.Speed
 
-            Using pdf = GetAsposePdfDocument(inputFile, options.InputPassword)
-                ' All parts are embedded into the HTML, and raster images go into PNG page
-                ' backgrounds. That keeps the result to the single file added to OutputFiles.
-                Dim aspose_options = New Aspose.Pdf.HtmlSaveOptions() With {.PartsEmbeddingMode = Aspose.Pdf.HtmlSaveOptions.PartsEmbeddingModes.EmbedAllIntoHtml,
-                                                                            .RasterImagesSavingMode = Aspose.Pdf.HtmlSaveOptions.RasterImagesSavingModes.AsEmbeddedPartsOfPngPageBackground,
-                                                                            .CustomProgressHandler = (Sub(info)
-                                                                                                          ' Only TotalProgress events are forwarded, as Value
-                                                                                                          ' out of MaxValue.
-                                                                                                          If (info.EventType = Aspose.Pdf.ProgressEventType.TotalProgress) Then
-                                                                                                              CallbackProgressDelegate(onProgressChangedDelegate, info.Value, info.MaxValue)
-                                                                                                          End If
-                                                                                                      End Sub)
-                                                                            }
-                pdf.Save(options.OutputFile, aspose_options)
-            End Using
-
-
-            ' Runs after the Using block, so the document is disposed before its file is deleted.
-            If inputPassword Then Utils.DeleteFile(inputFile)
+            Try
+                Using pdf = GetAsposePdfDocument(inputFile, options.InputPassword)
+                    ' All parts are embedded into the HTML, and raster images go into PNG page
+                    ' backgrounds. That keeps the result to the single file added to OutputFiles.
+                    Dim aspose_options = New Aspose.Pdf.HtmlSaveOptions() With {.PartsEmbeddingMode = Aspose.Pdf.HtmlSaveOptions.PartsEmbeddingModes.EmbedAllIntoHtml,
+                                                                                .RasterImagesSavingMode = Aspose.Pdf.HtmlSaveOptions.RasterImagesSavingModes.AsEmbeddedPartsOfPngPageBackground,
+                                                                                .CustomProgressHandler = (Sub(info)
+                                                                                                              ' Only TotalProgress events are forwarded, as Value
+                                                                                                              ' out of MaxValue.
+                                                                                                              If (info.EventType = Aspose.Pdf.ProgressEventType.TotalProgress) Then
+                                                                                                                  CallbackProgressDelegate(onProgressChangedDelegate, info.Value, info.MaxValue)
+                                                                                                              End If
+                                                                                                          End Sub)
+                                                                                }
+                    pdf.Save(options.OutputFile, aspose_options)
+                End Using
+            Finally
+                ' Runs after the Using block, so the document is disposed before its file is deleted,
+                ' whether the conversion succeeded or failed.
+                If inputPassword Then Utils.DeleteFile(inputFile)
+            End Try
 
 
             processResult.State = EnumState.Success

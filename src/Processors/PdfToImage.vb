@@ -88,6 +88,7 @@ Public Class PdfToImage
             Dim gifDevice As New Aspose.Pdf.Devices.GifDevice(rOptions)
             Dim jpegDevice As New Aspose.Pdf.Devices.JpegDevice(rOptions, 100)
             Dim pngDevice As New Aspose.Pdf.Devices.PngDevice(rOptions)
+            Dim tiffDevice As New Aspose.Pdf.Devices.TiffDevice(rOptions)
             For Each i In page_list
                 If (i <= page_count) Then
                     ' Page 7 of report.pdf as Jpeg gives "report-0007.jpeg". The extension is the
@@ -103,6 +104,9 @@ Public Class PdfToImage
                                 gifDevice.Process(asposePage, outputFile)
                             Case OutputType.Png
                                 pngDevice.Process(asposePage, outputFile)
+                            Case OutputType.Tiff
+                                ' The TIFF device renders a page range of the document, here just page i.
+                                tiffDevice.Process(asposeDocument, i, i, outputFile)
                         End Select
                         ' Releases the page's resources after rendering so memory does not grow
                         ' with the page count.

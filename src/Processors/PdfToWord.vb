@@ -39,7 +39,7 @@ Namespace Processors
 
             Dim inputPassword = False
             ' If inputPassword comes back True, inputFile is a temporary copy that is deleted on
-            ' every successful exit. The cloud then gets an empty password.
+            ' every exit, a failed local conversion too. The cloud then gets an empty password.
             Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "")
 
             ' Rewrites the file at filePath in place as RTF. The content is copied into memory and
@@ -51,12 +51,12 @@ Namespace Processors
                                                fs.CopyTo(ms)
                                                fs.Close()
                                            End Using
-                                           ' An exception here is caught below. Convert still
-                                           ' reports success, and the file keeps the content
-                                           ' Aspose.Pdf saved.
+                                           ' An exception here is passed on, so Convert does not
+                                           ' report a .rtf file that holds DOCX content.
                                            GetAsposeWordDocument(ms, "").Save(filePath, Aspose.Words.SaveFormat.Rtf)
                                        End Using
                                    Catch ex As Exception
+                                       Throw
                                    End Try
                                End Sub
 
@@ -87,35 +87,37 @@ Namespace Processors
             ' Marks the output as coming from the local conversion.
             processResult.ConvertPriority = enumConvertPriority.Speed
 
-            Using pdf = GetAsposePdfDocument(inputFile, options.InputPassword)
-                ' Flow recognition mode is set for the local Word output.
-                Dim aspose_options = New Aspose.Pdf.DocSaveOptions() With {.Mode = Aspose.Pdf.DocSaveOptions.RecognitionMode.Flow,
-                                                                           .CustomProgressHandler = (Sub(info)
-                                                                                                         ' Only TotalProgress events reach the caller's
-                                                                                                         ' progress delegate, as Value out of MaxValue.
-                                                                                                         If info.EventType = Aspose.Pdf.ProgressEventType.TotalProgress Then
-                                                                                                             CallbackProgressDelegate(onProgressChangedDelegate, info.Value, info.MaxValue)
-                                                                                                         End If
-                                                                                                     End Sub)
-                                                                           }
-                ' Only Doc selects the DOC format. Rtf and DocX both save DOCX here, and Rtf is
-                ' converted afterwards.
-                If options.OutputType = OutputType.Doc Then
-                    aspose_options.Format = Aspose.Pdf.DocSaveOptions.DocFormat.Doc
-                Else
-                    aspose_options.Format = Aspose.Pdf.DocSaveOptions.DocFormat.DocX
+            Try
+                Using pdf = GetAsposePdfDocument(inputFile, options.InputPassword)
+                    ' Flow recognition mode is set for the local Word output.
+                    Dim aspose_options = New Aspose.Pdf.DocSaveOptions() With {.Mode = Aspose.Pdf.DocSaveOptions.RecognitionMode.Flow,
+                                                                               .CustomProgressHandler = (Sub(info)
+                                                                                                             ' Only TotalProgress events reach the caller's
+                                                                                                             ' progress delegate, as Value out of MaxValue.
+                                                                                                             If info.EventType = Aspose.Pdf.ProgressEventType.TotalProgress Then
+                                                                                                                 CallbackProgressDelegate(onProgressChangedDelegate, info.Value, info.MaxValue)
+                                                                                                             End If
+                                                                                                         End Sub)
+                                                                               }
+                    ' Only Doc selects the DOC format. Rtf and DocX both save DOCX here, and Rtf is
+                    ' converted afterwards.
+                    If options.OutputType = OutputType.Doc Then
+                        aspose_options.Format = Aspose.Pdf.DocSaveOptions.DocFormat.Doc
+                    Else
+                        aspose_options.Format = Aspose.Pdf.DocSaveOptions.DocFormat.DocX
+                    End If
+                    pdf.Save(options.OutputFile, aspose_options)
+                End Using
+
+                ' Runs after the Using block, once Aspose.Pdf has written the output file that
+                ' convertToRtf reads back.
+                If options.OutputType = OutputType.Rtf Then
+                    convertToRtf(options.OutputFile)
                 End If
-                pdf.Save(options.OutputFile, aspose_options)
-            End Using
-
-            ' Runs after the Using block, once Aspose.Pdf has written the output file that
-            ' convertToRtf reads back.
-            If options.OutputType = OutputType.Rtf Then
-                convertToRtf(options.OutputFile)
-            End If
-
-            ' The temporary copy is deleted only after the output is complete.
-            If inputPassword Then Utils.DeleteFile(inputFile)
+            Finally
+                ' The temporary copy is deleted once the output is complete or has failed.
+                If inputPassword Then Utils.DeleteFile(inputFile)
+            End Try
 
 
             processResult.State = EnumState.Success

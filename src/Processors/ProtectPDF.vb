@@ -34,20 +34,21 @@ Namespace Processors
 
             CallbackProgressDelegate(onProgressChangedDelegate, 0, 100)
 
-            Dim pdfDoc As Pdf.Document = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword)
+            Using pdfDoc As Pdf.Document = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword)
 
-            Dim password = options.Password
-            ' With no password the document is saved again without added encryption.
-            If Not String.IsNullOrEmpty(password) Then
-                ' Starts from every permission forbidden and re-allows only screen readers. The
-                ' same password serves as both user and owner password, using AES 128.
-                Dim documentPrivilege = Pdf.Facades.DocumentPrivilege.ForbidAll
-                documentPrivilege.AllowScreenReaders = True
-                pdfDoc.Encrypt(password, password _
-                                , documentPrivilege _
-                                , Pdf.CryptoAlgorithm.AESx128, False)
-            End If
-            pdfDoc.Save(options.OutputFile)
+                Dim password = options.Password
+                ' With no password the document is saved again without added encryption.
+                If Not String.IsNullOrEmpty(password) Then
+                    ' Starts from every permission forbidden and re-allows only screen readers. The
+                    ' same password serves as both user and owner password, using AES 128.
+                    Dim documentPrivilege = Pdf.Facades.DocumentPrivilege.ForbidAll
+                    documentPrivilege.AllowScreenReaders = True
+                    pdfDoc.Encrypt(password, password _
+                                    , documentPrivilege _
+                                    , Pdf.CryptoAlgorithm.AESx128, False)
+                End If
+                pdfDoc.Save(options.OutputFile)
+            End Using
 
             CallbackProgressDelegate(onProgressChangedDelegate, 100, 100)
             result.EndTime = Now

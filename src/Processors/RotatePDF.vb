@@ -37,27 +37,28 @@ Namespace Processors
             'start
             CallbackProgressDelegate(onProgressChangedDelegate, 0, 100)
 
-            Dim mainDocument As Aspose.Pdf.Document = GetAsposePdfDocument(options.InputFile, options.InputPassword)
+            Using mainDocument As Aspose.Pdf.Document = GetAsposePdfDocument(options.InputFile, options.InputPassword)
 
-            ' The ranges are resolved against the real page count of the loaded document.
-            Dim rotateDict = options.GetRotateArgs(mainDocument.Pages.Count)
+                ' The ranges are resolved against the real page count of the loaded document.
+                Dim rotateDict = options.GetRotateArgs(mainDocument.Pages.Count)
 
-            '通过遍历需要旋转的键（旋转角度）来对相应的页数进行旋转
-            For Each pageSet As KeyValuePair(Of Aspose.Pdf.Rotation, ArrayList) In rotateDict
+                '通过遍历需要旋转的键（旋转角度）来对相应的页数进行旋转
+                For Each pageSet As KeyValuePair(Of Aspose.Pdf.Rotation, ArrayList) In rotateDict
 
-                ' Aspose.PDF page indexes are 1-based.
-                For pg As Integer = 1 To mainDocument.Pages.Count
-                    If pageSet.Value.Contains((pg)) Then
-                        ' Assigning Rotate sets the angle outright and replaces any existing
-                        ' value.
-                        mainDocument.Pages(pg).Rotate = pageSet.Key
-                    End If
+                    ' Aspose.PDF page indexes are 1-based.
+                    For pg As Integer = 1 To mainDocument.Pages.Count
+                        If pageSet.Value.Contains((pg)) Then
+                            ' Assigning Rotate sets the angle outright and replaces any existing
+                            ' value.
+                            mainDocument.Pages(pg).Rotate = pageSet.Key
+                        End If
+                    Next
+
                 Next
 
-            Next
 
-
-            mainDocument.Save(options.OutputFile)
+                mainDocument.Save(options.OutputFile)
+            End Using
 
             result.State = EnumState.Success
             result.InputOptions = options
@@ -90,8 +91,8 @@ Namespace Processors
 
                 Dim rotateDict As New Dictionary(Of Aspose.Pdf.Rotation, ArrayList)
 
-                ' An exception stops parsing at that point. The angles already added are returned
-                ' and no error is reported.
+                ' An exception stops parsing and is passed on, so no file is saved with only some
+                ' of the rotations.
                 Try
                     Dim jsonProperties = GetArgs(New String() {"angle"})
                     ' With no angle arguments, the dictionary stays empty and the file is saved
@@ -138,6 +139,7 @@ Namespace Processors
                     Next
 
                 Catch ex As Exception
+                    Throw
                 End Try
 
                 Return rotateDict

@@ -63,7 +63,8 @@ Namespace Processors
             result.ConvertPriority = enumConvertPriority.Speed
             Dim fn = Path.GetFileNameWithoutExtension(options.InputFile)
 
-            Dim inputDoc As Pdf.PageCollection = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword).Pages
+            Dim inputDocument As Pdf.Document = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword)
+            Dim inputDoc As Pdf.PageCollection = inputDocument.Pages
             Dim idxPage As Integer = 0
             Dim idxFile As Integer = 1
 
@@ -131,6 +132,7 @@ Namespace Processors
                     result.OutputFiles.Add(newfn)
                 Next
             End If
+            inputDocument.Dispose()
             result.InputOptions = options
             result.EndTime = Now
             ' Success is set unconditionally. Exceptions above propagate to the caller.

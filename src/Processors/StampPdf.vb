@@ -148,7 +148,7 @@ Namespace Processors
                 Public ReadOnly Property StampOpacity() As Double
                     Get
                         Dim opacity As Double = 1
-                        Double.TryParse(GetArg("opacity", 1.0), opacity)
+                        Double.TryParse(GetArg("opacity", 1.0), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, opacity)
                         ' Values outside 0..1 fall back to 1, which is fully opaque.
                         If opacity >= 0 AndAlso opacity <= 1 Then
                             Return opacity
@@ -333,20 +333,20 @@ Namespace Processors
                             Dim angle As Double = Math.Atan2(page_size.Height, page_size.Width) * 180 / Math.PI
                             text_align = CssTextAlign.center
                             vertical_align = CssVerticalAlign.middle
-                            inner_style_list.Add($"-webkit-transform: translateY(-50%) rotate({angle}deg);")
+                            inner_style_list.Add($"-webkit-transform: translateY(-50%) rotate({angle.ToString(Globalization.CultureInfo.InvariantCulture)}deg);")
                         Case StampPdf.StampPosition.ReverseDiagonal
                             ' Negating the angle makes the text run along the other diagonal, for
                             ' example -36.87 degrees on an 800x600 size.
                             Dim angle As Double = -(Math.Atan2(page_size.Height, page_size.Width) * 180 / Math.PI)
                             text_align = CssTextAlign.center
                             vertical_align = CssVerticalAlign.middle
-                            inner_style_list.Add($"-webkit-transform: translateY(-50%) rotate({angle}deg);")
+                            inner_style_list.Add($"-webkit-transform: translateY(-50%) rotate({angle.ToString(Globalization.CultureInfo.InvariantCulture)}deg);")
                         Case Else
                             text_align = CssTextAlign.center
                             vertical_align = CssVerticalAlign.middle
                     End Select
                     ' The same opacity rule is added to the outer, middle and inner style lists.
-                    Dim common_style As String = $"opacity: {StampOpacity};"
+                    Dim common_style As String = $"opacity: {StampOpacity.ToString(Globalization.CultureInfo.InvariantCulture)};"
                     outer_style_list.Add(common_style)
                     outer_style_list.Add($"width: {page_size.Width}px;")
                     outer_style_list.Add($"height: {page_size.Height}px;")
@@ -444,151 +444,153 @@ Namespace Processors
 
             Dim process_result As New ProcessResult()
             options.OutputFile = options.GetOutputFile
-            Dim pdf As Aspose.Pdf.Document = GetAsposePdfDocument(options.InputFile, options.InputPassword)
-            ' Removes the document's encryption after it is opened with the input password, so the
-            ' output is saved without it.
-            pdf.Decrypt()
-            Dim all_setting As StampPdf.Options.StampSetting() = options.GetStampSettings(pdf.Pages.Count)
+            Using pdf As Aspose.Pdf.Document = GetAsposePdfDocument(options.InputFile, options.InputPassword)
+                ' Removes the document's encryption after it is opened with the input password, so the
+                ' output is saved without it.
+                pdf.Decrypt()
+                Dim all_setting As StampPdf.Options.StampSetting() = options.GetStampSettings(pdf.Pages.Count)
 
-            ' Counts every page of every setting before any stamping, so the progress scale covers
-            ' all settings together rather than restarting for each one.
-            Dim total_operation_times = 0
-            all_setting.ToList.ForEach(Sub(s)
-                                           total_operation_times += s.Range.Count
-                                       End Sub)
-            For Each setting In all_setting
-                Dim page_size As System.Drawing.Size = setting.PageSize
+                ' Counts every page of every setting before any stamping, so the progress scale covers
+                ' all settings together rather than restarting for each one.
+                Dim total_operation_times = 0
+                all_setting.ToList.ForEach(Sub(s)
+                                               total_operation_times += s.Range.Count
+                                           End Sub)
+                For Each setting In all_setting
+                    Dim page_size As System.Drawing.Size = setting.PageSize
 
-                If options.StampType = StampPdf.StampType.Text Then
-                    If "wkhtmltopdf" = "wkhtmltopdf" Then
-                        Dim html As String = WkHtmlToPdf.CreatePdf(setting.GetTextStampHtml(page_size), page_size)
-                        Dim one_page_pdf As Aspose.Pdf.Document = GetAsposePdfDocument(html, "")
-                        ' The page is read from one_page_pdf, which is loaded above, so the
-                        ' temporary file on disk can be removed first.
-                        Utils.DeleteFile(html)
-                        ' The generated one-page PDF already places the text within page_size. It
-                        ' is therefore stamped from the top-left corner with zero indents instead
-                        ' of reusing the position setting.
-                        Dim page_stamp As New PdfPageStamp(one_page_pdf.Pages(1))
-                        page_stamp.Background = setting.StampLayoutBackground
-                        page_stamp.XIndent = 0
-                        page_stamp.YIndent = 0
-                        page_stamp.HorizontalAlignment = HorizontalAlignment.Left
-                        page_stamp.VerticalAlignment = VerticalAlignment.Top
-                        ' Each setting sets the bar back to 10 before its own page loop.
-                        CallbackProgressDelegate(onProgressChangedDelegate, 10, 100)
-                        For Each page_number In setting.Range
+                    If options.StampType = StampPdf.StampType.Text Then
+                        If "wkhtmltopdf" = "wkhtmltopdf" Then
+                            Dim html As String = WkHtmlToPdf.CreatePdf(setting.GetTextStampHtml(page_size), page_size)
+                            Dim one_page_pdf As Aspose.Pdf.Document = GetAsposePdfDocument(html, "")
+                            ' The page is read from one_page_pdf, which is loaded above, so the
+                            ' temporary file on disk can be removed first.
+                            Utils.DeleteFile(html)
+                            ' The generated one-page PDF already places the text within page_size. It
+                            ' is therefore stamped from the top-left corner with zero indents instead
+                            ' of reusing the position setting.
+                            Dim page_stamp As New PdfPageStamp(one_page_pdf.Pages(1))
+                            page_stamp.Background = setting.StampLayoutBackground
+                            page_stamp.XIndent = 0
+                            page_stamp.YIndent = 0
+                            page_stamp.HorizontalAlignment = HorizontalAlignment.Left
+                            page_stamp.VerticalAlignment = VerticalAlignment.Top
+                            ' Each setting sets the bar back to 10 before its own page loop.
+                            CallbackProgressDelegate(onProgressChangedDelegate, 10, 100)
+                            For Each page_number In setting.Range
+                                Try
+                                    UpdateAddStampProgress(total_operation_times)
+                                    pdf.Pages(page_number).AddStamp(page_stamp)
+                                Catch ex As Exception
+
+                                End Try
+
+                            Next
+                            one_page_pdf.Dispose()
+                        Else
+                            Dim text_stamp As New TextStamp(setting.StampText)
+                            text_stamp.Background = setting.StampLayoutBackground
                             Try
-                                UpdateAddStampProgress(total_operation_times)
-                                pdf.Pages(page_number).AddStamp(page_stamp)
+                                If Not String.IsNullOrEmpty(setting.StampTextFont) Then
+                                    text_stamp.TextState.Font = Aspose.Pdf.Text.FontRepository.FindFont(setting.StampTextFont)
+                                End If
                             Catch ex As Exception
 
                             End Try
-
-                        Next
-                    Else
-                        Dim text_stamp As New TextStamp(setting.StampText)
-                        text_stamp.Background = setting.StampLayoutBackground
-                        Try
-                            If Not String.IsNullOrEmpty(setting.StampTextFont) Then
-                                text_stamp.TextState.Font = Aspose.Pdf.Text.FontRepository.FindFont(setting.StampTextFont)
+                            text_stamp.TextState.FontSize = setting.StampTextFontSize
+                            text_stamp.TextState.ForegroundColor = Aspose.Pdf.Color.FromRgb(setting.StampTextFontColor)
+                            Dim position_info = setting.StampPosition
+                            ' Absolute positions keep the stamp's own alignment and are placed only
+                            ' through the indents set below.
+                            If position_info.Position <> StampPdf.StampPosition.Absolute Then
+                                text_stamp.HorizontalAlignment = position_info.HorizontalAlignment
+                                text_stamp.VerticalAlignment = position_info.VerticalAlignment
                             End If
-                        Catch ex As Exception
 
-                        End Try
-                        text_stamp.TextState.FontSize = setting.StampTextFontSize
-                        text_stamp.TextState.ForegroundColor = Aspose.Pdf.Color.FromRgb(setting.StampTextFontColor)
+                            Select Case position_info.Position
+                                Case StampPdf.StampPosition.Diagonal
+                                    ' The angle comes from the document's PageInfo size, not from the
+                                    ' setting's PageSize. For a 595x842 page it is about 54.76
+                                    ' degrees.
+                                    Dim angle As Double = Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI
+                                    text_stamp.RotateAngle = angle
+                                Case StampPdf.StampPosition.ReverseDiagonal
+                                    Dim angle As Double = -(Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI)
+                                    text_stamp.RotateAngle = angle
+                                Case StampPdf.StampPosition.Absolute
+                                    ' The indents are passed without the pixel-to-point conversion
+                                    ' that the image branch applies.
+                                    text_stamp.XIndent = position_info.XIndent
+                                    text_stamp.YIndent = position_info.YIndent
+                            End Select
+
+
+                            text_stamp.Opacity = setting.StampOpacity
+                            ' Each setting sets the bar back to 10 before its own page loop.
+                            CallbackProgressDelegate(onProgressChangedDelegate, 10, 100)
+                            For Each page_number In setting.Range
+                                Try
+                                    UpdateAddStampProgress(total_operation_times)
+                                    pdf.Pages(page_number).AddStamp(text_stamp)
+                                Catch ex As Exception
+
+                                End Try
+                            Next
+                        End If
+
+                    ElseIf File.Exists(setting.StampImage) Then
+                        Dim image_stamp As New ImageStamp(setting.StampImage) With
+                            {
+                                .Background = setting.StampLayoutBackground,
+                                .BottomMargin = 0,
+                                .TopMargin = 0,
+                                .LeftMargin = 0,
+                                .RightMargin = 0,
+                                .OutlineWidth = 0,
+                                .Zoom = 0.75
+                            }
+
                         Dim position_info = setting.StampPosition
                         ' Absolute positions keep the stamp's own alignment and are placed only
                         ' through the indents set below.
                         If position_info.Position <> StampPdf.StampPosition.Absolute Then
-                            text_stamp.HorizontalAlignment = position_info.HorizontalAlignment
-                            text_stamp.VerticalAlignment = position_info.VerticalAlignment
+                            image_stamp.HorizontalAlignment = position_info.HorizontalAlignment
+                            image_stamp.VerticalAlignment = position_info.VerticalAlignment
                         End If
 
                         Select Case position_info.Position
                             Case StampPdf.StampPosition.Diagonal
-                                ' The angle comes from the document's PageInfo size, not from the
-                                ' setting's PageSize. For a 595x842 page it is about 54.76
-                                ' degrees.
-                                Dim angle As Double = Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI
-                                text_stamp.RotateAngle = angle
-                            Case StampPdf.StampPosition.ReverseDiagonal
                                 Dim angle As Double = -(Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI)
-                                text_stamp.RotateAngle = angle
+                                image_stamp.RotateAngle = angle
+                            Case StampPdf.StampPosition.ReverseDiagonal
+                                Dim angle As Double = Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI
+                                image_stamp.RotateAngle = angle
                             Case StampPdf.StampPosition.Absolute
-                                ' The indents are passed without the pixel-to-point conversion
-                                ' that the image branch applies.
-                                text_stamp.XIndent = position_info.XIndent
-                                text_stamp.YIndent = position_info.YIndent
+                                image_stamp.XIndent = Helper.GetPointFromPixel(position_info.XIndent)
+                                ' A PDF measures YIndent up from the bottom, while the setting
+                                ' measures y down from the top. For example, a page height of 1000, an
+                                ' image height of 200 and a y of 100 give 1000 - 200 - 100 = 700
+                                ' pixels from the bottom, before conversion to points. Without a size
+                                ' the page height is the document's own.
+                                image_stamp.YIndent = If(setting.PageSize.IsEmpty, pdf.PageInfo.Height, Helper.GetPointFromPixel(setting.PageSize.Height)) - Helper.GetPointFromPixel(CInt(image_stamp.Height)) - Helper.GetPointFromPixel(position_info.YIndent)
                         End Select
-
-
-                        text_stamp.Opacity = setting.StampOpacity
+                        image_stamp.Opacity = setting.StampOpacity
                         ' Each setting sets the bar back to 10 before its own page loop.
                         CallbackProgressDelegate(onProgressChangedDelegate, 10, 100)
                         For Each page_number In setting.Range
                             Try
                                 UpdateAddStampProgress(total_operation_times)
-                                pdf.Pages(page_number).AddStamp(text_stamp)
+                                pdf.Pages(page_number).AddStamp(image_stamp)
                             Catch ex As Exception
 
                             End Try
+
                         Next
                     End If
+                Next
 
-                ElseIf File.Exists(setting.StampImage) Then
-                    Dim image_stamp As New ImageStamp(setting.StampImage) With
-                        {
-                            .Background = setting.StampLayoutBackground,
-                            .BottomMargin = 0,
-                            .TopMargin = 0,
-                            .LeftMargin = 0,
-                            .RightMargin = 0,
-                            .OutlineWidth = 0,
-                            .Zoom = 0.75
-                        }
-
-                    Dim position_info = setting.StampPosition
-                    ' Absolute positions keep the stamp's own alignment and are placed only
-                    ' through the indents set below.
-                    If position_info.Position <> StampPdf.StampPosition.Absolute Then
-                        image_stamp.HorizontalAlignment = position_info.HorizontalAlignment
-                        image_stamp.VerticalAlignment = position_info.VerticalAlignment
-                    End If
-
-                    Select Case position_info.Position
-                        Case StampPdf.StampPosition.Diagonal
-                            Dim angle As Double = -(Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI)
-                            image_stamp.RotateAngle = angle
-                        Case StampPdf.StampPosition.ReverseDiagonal
-                            Dim angle As Double = Math.Atan2(pdf.PageInfo.Height, pdf.PageInfo.Width) * 180 / Math.PI
-                            image_stamp.RotateAngle = angle
-                        Case StampPdf.StampPosition.Absolute
-                            image_stamp.XIndent = Helper.GetPointFromPixel(position_info.XIndent)
-                            ' A PDF measures YIndent up from the bottom, while the setting
-                            ' measures y down from the top. For example, a page height of 1000, an
-                            ' image height of 200 and a y of 100 give 1000 - 200 - 100 = 700
-                            ' pixels from the bottom, before conversion to points.
-                            image_stamp.YIndent = Helper.GetPointFromPixel(setting.PageSize.Height) - Helper.GetPointFromPixel(CInt(image_stamp.Height)) - Helper.GetPointFromPixel(position_info.YIndent)
-                    End Select
-                    image_stamp.Opacity = setting.StampOpacity
-                    ' Each setting sets the bar back to 10 before its own page loop.
-                    CallbackProgressDelegate(onProgressChangedDelegate, 10, 100)
-                    For Each page_number In setting.Range
-                        Try
-                            UpdateAddStampProgress(total_operation_times)
-                            pdf.Pages(page_number).AddStamp(image_stamp)
-                        Catch ex As Exception
-
-                        End Try
-
-                    Next
-                End If
-            Next
-
-            pdf.Save(options.OutputFile)
-            pdf.Dispose()
+                pdf.Save(options.OutputFile)
+            End Using
             CallbackProgressDelegate(onProgressChangedDelegate, 100, 100)
             process_result.State = EnumState.Success
             process_result.EndTime = Now

@@ -72,7 +72,7 @@ Namespace Processors
             Dim rangeList As ArrayList = options.GetRangeList(totalPageCount)
 
             'Save the file directly,suppose the rangeList is nothing
-            If Settings.AppActivated AndAlso (rangeList Is Nothing OrElse rangeList.Count >= totalNodeCount) Then
+            If Settings.AppActivated AndAlso (rangeList Is Nothing OrElse rangeList.Count >= totalPageCount) Then
                 wordDocument.Save(options.OutputFile, Aspose.Words.SaveFormat.Pdf)
             Else
 

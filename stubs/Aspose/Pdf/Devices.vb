@@ -1,6 +1,6 @@
 ' Stand-in for Aspose.Pdf.Devices (the paid Aspose.Pdf library): a page rendered at the device's
 ' resolution by Debian's pdftoppm (poppler-utils) as PNG or JPEG; BMP and GIF converted from the
-' PNG with System.Drawing.
+' PNG with System.Drawing, and so is TIFF, one page to a file (libgdiplus writes no multi-page TIFF).
 Namespace Aspose.Pdf.Devices
 
     Public Class Resolution
@@ -65,6 +65,23 @@ Namespace Aspose.Pdf.Devices
         End Sub
 
         Public ReadOnly Property Quality As Integer
+    End Class
+
+    ' A document device: pages fromPage to toPage into one TIFF file.
+    Public Class TiffDevice
+        Public Sub New(resolution As Resolution)
+            Me.Resolution = resolution
+        End Sub
+
+        Public ReadOnly Property Resolution As Resolution
+
+        Public Sub Process(document As Document, fromPage As Integer, toPage As Integer, outputFile As String)
+            If toPage <> fromPage Then Throw New NotSupportedException("A multi-page TIFF cannot be written here.")
+            Using img As New System.Drawing.Bitmap(New MemoryStream(Poppler.Render(document.Pages(fromPage), Resolution.Dpi)))
+                img.SetResolution(Resolution.Dpi, Resolution.Dpi)
+                img.Save(outputFile, System.Drawing.Imaging.ImageFormat.Tiff)
+            End Using
+        End Sub
     End Class
 
 End Namespace
