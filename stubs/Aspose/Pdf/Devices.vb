@@ -24,7 +24,7 @@ Namespace Aspose.Pdf.Devices
         Public Sub Process(page As Page, outputFile As String)
             Dim jpeg = TryCast(Me, JpegDevice)
             Dim data = Poppler.Render(page, Resolution.Dpi, If(jpeg Is Nothing, 0, jpeg.Quality))
-            If _format Is System.Drawing.Imaging.ImageFormat.Bmp OrElse _format Is System.Drawing.Imaging.ImageFormat.Gif Then
+            If _format Is System.Drawing.Imaging.ImageFormat.Bmp OrElse _format Is System.Drawing.Imaging.ImageFormat.Gif OrElse _format Is System.Drawing.Imaging.ImageFormat.Tiff Then
                 Using img As New System.Drawing.Bitmap(New MemoryStream(data))
                     img.SetResolution(Resolution.Dpi, Resolution.Dpi)
                     img.Save(outputFile, _format)
@@ -67,20 +67,16 @@ Namespace Aspose.Pdf.Devices
         Public ReadOnly Property Quality As Integer
     End Class
 
-    ' A document device: pages fromPage to toPage into one TIFF file.
+    ' A document device in Aspose.Pdf: pages fromPage to toPage into one TIFF file, here one page.
     Public Class TiffDevice
+        Inherits PageDevice
         Public Sub New(resolution As Resolution)
-            Me.Resolution = resolution
+            MyBase.New(resolution, System.Drawing.Imaging.ImageFormat.Tiff)
         End Sub
 
-        Public ReadOnly Property Resolution As Resolution
-
-        Public Sub Process(document As Document, fromPage As Integer, toPage As Integer, outputFile As String)
+        Public Overloads Sub Process(document As Document, fromPage As Integer, toPage As Integer, outputFile As String)
             If toPage <> fromPage Then Throw New NotSupportedException("A multi-page TIFF cannot be written here.")
-            Using img As New System.Drawing.Bitmap(New MemoryStream(Poppler.Render(document.Pages(fromPage), Resolution.Dpi)))
-                img.SetResolution(Resolution.Dpi, Resolution.Dpi)
-                img.Save(outputFile, System.Drawing.Imaging.ImageFormat.Tiff)
-            End Using
+            Process(document.Pages(fromPage), outputFile)
         End Sub
     End Class
 
