@@ -45,9 +45,9 @@ Public Class OCR2
             Return processResult
         End If
 
-        Dim inputPassword = False
+        Dim isDecrypted = False
         ' Passes "-2" where the extract processors pass an empty string.
-        Dim inputFile = Processors.BaseProcessor.GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "-2")
+        Dim inputFile = Processors.BaseProcessor.GetAsposePdfFile(options.InputFile, options.InputPassword, isDecrypted, False, True, "-2")
 
 
         ' Priority is forced to Quality, so OCR always goes through the cloud service. The
@@ -57,7 +57,7 @@ Public Class OCR2
         '尝试使用Cloud转换
         If options.ConvertPriority = enumConvertPriority.Quality Then
             Dim cloudOptions As New Processors.CloudPDFConvert.Options() With {
-                .InputFiles = {New Processors.FileMetaInfo() With {.FileName = inputFile, .Password = If(inputPassword, "", options.InputPassword)}},
+                .InputFiles = {New Processors.FileMetaInfo() With {.FileName = inputFile, .Password = If(isDecrypted, "", options.InputPassword)}},
                 .OutputDir = options.OutputDir,
                 .ActionType = Processors.Actions.enumActionType.OCR2,
                  .InnerOptions = options
@@ -66,7 +66,7 @@ Public Class OCR2
 
             ' The temporary copy is deleted right after the cloud call, before its state is
             ' checked.
-            If inputPassword Then Utils.DeleteFile(inputFile)
+            If isDecrypted Then Utils.DeleteFile(inputFile)
 
 
             ' After a cloud failure nothing else converts the file. The cloud result is
@@ -83,7 +83,7 @@ Public Class OCR2
 
         DD("USE Aspose......")
 
-        If inputPassword Then Utils.DeleteFile(inputFile)
+        If isDecrypted Then Utils.DeleteFile(inputFile)
 
         processResult.EndTime = Now
         processResult.InputOptions = options

@@ -38,10 +38,10 @@ Namespace Processors
                 Return processResult
             End If
 
-            Dim inputPassword = False
-            ' When inputPassword comes back True, the returned file is treated as a temporary
+            Dim isDecrypted = False
+            ' When isDecrypted comes back True, the returned file is treated as a temporary
             ' copy. It is deleted on both the cloud success path and after the local save, failed or not.
-            Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "")
+            Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, isDecrypted, False, True, "")
 
             processResult.ConvertPriority = options.ConvertPriority
 
@@ -50,7 +50,7 @@ Namespace Processors
                 ' With a temporary copy the cloud gets an empty password, since inputFile is then
                 ' the file GetAsposePdfFile returned rather than the original.
                 Dim cloudOptions As New CloudPDFConvert.Options() With {
-                    .InputFiles = {New FileMetaInfo() With {.FileName = inputFile, .Password = If(inputPassword, "", options.InputPassword)}},
+                    .InputFiles = {New FileMetaInfo() With {.FileName = inputFile, .Password = If(isDecrypted, "", options.InputPassword)}},
                     .OutputDir = options.OutputDir,
                     .ActionType = Actions.enumActionType.PdfToExcel,
                      .InnerOptions = options
@@ -60,7 +60,7 @@ Namespace Processors
                 processResult = CloudPDFConvert.Instance.Convert(cloudOptions, onProgressChangedDelegate, Nothing, onTrackDelegate)
 
                 If processResult.State = EnumState.Success Then
-                    If inputPassword Then Utils.DeleteFile(inputFile)
+                    If isDecrypted Then Utils.DeleteFile(inputFile)
                     processResult.EndTime = Now
                     processResult.InputOptions = options
                     Return processResult
@@ -84,7 +84,7 @@ Namespace Processors
             Finally
                 ' Runs after the Using block, so the document is disposed before its file is deleted,
                 ' whether the conversion succeeded or failed.
-                If inputPassword Then Utils.DeleteFile(inputFile)
+                If isDecrypted Then Utils.DeleteFile(inputFile)
             End Try
 
 

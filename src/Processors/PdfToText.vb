@@ -40,17 +40,17 @@ Namespace Processors
                 Return processResult
             End If
 
-            Dim inputPassword = False
-            ' If inputPassword comes back True, inputFile is a temporary copy that is deleted on
+            Dim isDecrypted = False
+            ' If isDecrypted comes back True, inputFile is a temporary copy that is deleted on
             ' every successful exit. The cloud then gets an empty password.
-            Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "")
+            Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, isDecrypted, False, True, "")
 
             processResult.ConvertPriority = options.ConvertPriority
 
             '尝试使用Cloud转换
             If options.ConvertPriority = enumConvertPriority.Quality Then
                 Dim cloudOptions As New CloudPDFConvert.Options() With {
-                    .InputFiles = {New FileMetaInfo() With {.FileName = inputFile, .Password = If(inputPassword, "", options.InputPassword)}},
+                    .InputFiles = {New FileMetaInfo() With {.FileName = inputFile, .Password = If(isDecrypted, "", options.InputPassword)}},
                     .OutputDir = options.OutputDir,
                     .ActionType = Actions.enumActionType.PdfToText,
                     .InnerOptions = options
@@ -59,7 +59,7 @@ Namespace Processors
                 ' overwrites its fields.
                 processResult = CloudPDFConvert.Instance.Convert(cloudOptions, onProgressChangedDelegate, Nothing, onTrackDelegate)
                 If processResult.State = EnumState.Success Then
-                    If inputPassword Then Utils.DeleteFile(inputFile)
+                    If isDecrypted Then Utils.DeleteFile(inputFile)
                     processResult.EndTime = Now
                     processResult.InputOptions = options
                     Return processResult
@@ -91,7 +91,7 @@ Namespace Processors
 
 
             ' Runs after the Using block, so the document is disposed before its file is deleted.
-            If inputPassword Then Utils.DeleteFile(inputFile)
+            If isDecrypted Then Utils.DeleteFile(inputFile)
 
 
             processResult.State = EnumState.Success

@@ -37,10 +37,10 @@ Namespace Processors
                 Return processResult
             End If
 
-            Dim inputPassword = False
-            ' If inputPassword comes back True, inputFile is a temporary copy that is deleted on
+            Dim isDecrypted = False
+            ' If isDecrypted comes back True, inputFile is a temporary copy that is deleted on
             ' every exit, a failed local conversion too. The cloud then gets an empty password.
-            Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, inputPassword, False, True, "")
+            Dim inputFile = GetAsposePdfFile(options.InputFile, options.InputPassword, isDecrypted, False, True, "")
 
             ' Rewrites the file at filePath in place as RTF. The content is copied into memory and
             ' the file stream is closed first, so Save can overwrite the same path.
@@ -66,7 +66,7 @@ Namespace Processors
             '尝试使用Cloud转换
             If options.ConvertPriority = enumConvertPriority.Quality Then
                 Dim cloudOptions As New CloudPDFConvert.Options() With {
-                    .InputFiles = {New FileMetaInfo() With {.FileName = inputFile, .Password = If(inputPassword, "", options.InputPassword)}},
+                    .InputFiles = {New FileMetaInfo() With {.FileName = inputFile, .Password = If(isDecrypted, "", options.InputPassword)}},
                     .OutputDir = options.OutputDir,
                     .ActionType = Actions.enumActionType.PdfToWord,
                     .InnerOptions = options
@@ -76,7 +76,7 @@ Namespace Processors
                 processResult = CloudPDFConvert.Instance.Convert(cloudOptions, onProgressChangedDelegate, Nothing, onTrackDelegate)
                 DD(String.Format("Cloud convert: {0}", processResult.ToString()))
                 If processResult.State = EnumState.Success Then
-                    If inputPassword Then Utils.DeleteFile(inputFile)
+                    If isDecrypted Then Utils.DeleteFile(inputFile)
                     processResult.EndTime = Now
                     processResult.InputOptions = options
                     Return processResult
@@ -116,7 +116,7 @@ Namespace Processors
                 End If
             Finally
                 ' The temporary copy is deleted once the output is complete or has failed.
-                If inputPassword Then Utils.DeleteFile(inputFile)
+                If isDecrypted Then Utils.DeleteFile(inputFile)
             End Try
 
 
