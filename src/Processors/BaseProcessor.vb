@@ -134,7 +134,7 @@ Namespace Processors
             Return New Aspose.Words.Document(CStr(source), loadOptions)
         End Function
 
-        Public Shared Function GetAsposeSliderPresentation(file As String, password As String) As Aspose.Slides.Presentation
+        Public Shared Function GetAsposeSlidesPresentation(file As String, password As String) As Aspose.Slides.Presentation
             Dim loadOptions As New Aspose.Slides.LoadOptions
             If Not String.IsNullOrEmpty(password) Then loadOptions.Password = password
             Return New Aspose.Slides.Presentation(file, loadOptions)

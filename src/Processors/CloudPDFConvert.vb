@@ -285,7 +285,7 @@ Public Class CloudPDFConvert
                 options.AppendLogsData("client_cloud_session_6")
 
                 Dim dictResponse As New Dictionary(Of String, Tuple(Of Integer, String))
-                Dim tokenSource As New CountdownEvent(options.InputFiles.Length)
+                Dim uploadCompleteSignal As New CountdownEvent(options.InputFiles.Length)
 
                 For Each f In options.InputFiles
                     If Not dictResponse.ContainsKey(f.FileName) Then
@@ -321,18 +321,18 @@ Public Class CloudPDFConvert
                                                                             Me.Track(track_kvs)
                                                                         Catch ex As Exception
                                                                         End Try
-                                                                        tokenSource.Signal()
+                                                                        uploadCompleteSignal.Signal()
                                                                     End Sub)
                         Else
                             processResult.State = EnumState.Failed
-                            tokenSource.Signal()
+                            uploadCompleteSignal.Signal()
                         End If
                     Else
-                        tokenSource.Signal()
+                        uploadCompleteSignal.Signal()
                     End If
                 Next
 
-                tokenSource.Wait()
+                uploadCompleteSignal.Wait()
 
                 CallbackProgress(Steps.Uploading)
                 options.AppendLogsData("client_cloud_upload_8")
@@ -363,7 +363,7 @@ Public Class CloudPDFConvert
             Logger.Log.i("Cloud task: CreateTask: " & taskId)
             options.AppendLogsData("client_cloud_createtask_9")
 
-            Dim tokenSource As New CountdownEvent(1)
+            Dim downloadCompleteSignal As New CountdownEvent(1)
             QueryTask(taskId, Sub(result)
                                   Select Case result.Status
                                       Case TaskStatus.Converting
@@ -427,15 +427,15 @@ Public Class CloudPDFConvert
                                                                        End Try
                                                                        downloadState = EnumState.Success
                                                                    End If
-                                                                   tokenSource.Signal()
+                                                                   downloadCompleteSignal.Signal()
                                                                End Sub, False, options.OutputFile, False, Nothing)
                                       Case TaskStatus.Failed
                                           downloadState = EnumState.Failed
-                                          tokenSource.Signal()
+                                          downloadCompleteSignal.Signal()
                                   End Select
                               End Sub)
 
-            tokenSource.Wait()
+            downloadCompleteSignal.Wait()
             CallbackProgress(Steps.Finish)
             options.AppendLogsData("client_cloud_end_120")
             Dim logs_data = options.LogsData

@@ -38,8 +38,8 @@ Namespace Processors
             End If
             result.ConvertPriority = options.ConvertPriority
             If options.ConvertPriority = enumConvertPriority.Quality Then
-                Dim opt2 As New CloudPDFConvert.Options With {.InputFiles = options.InputFiles, .OutputDir = options.OutputDir, .ActionType = Actions.enumActionType.CompressPdf, .InnerOptions = options}
-                result = CloudPDFConvert.Instance.Convert(opt2, onProgressChangedDelegate, Nothing, onTrackDelegate)
+                Dim cloudOptions As New CloudPDFConvert.Options With {.InputFiles = options.InputFiles, .OutputDir = options.OutputDir, .ActionType = Actions.enumActionType.CompressPdf, .InnerOptions = options}
+                result = CloudPDFConvert.Instance.Convert(cloudOptions, onProgressChangedDelegate, Nothing, onTrackDelegate)
                 ' On cloud success the cloud result is returned directly, and the local engines
                 ' and the final progress callback are skipped.
                 If result.State = EnumState.Success Then
@@ -163,9 +163,9 @@ Namespace Processors
                 Get
                     ' A missing argument yields 90. A value TryParse rejects yields 0, which the
                     ' clamp below turns into 1.
-                    Dim dimImageQuality As Integer = 90
-                    Dim result As Integer = dimImageQuality
-                    Integer.TryParse(GetArg("image-quality", dimImageQuality), result)
+                    Dim defaultImageQuality As Integer = 90
+                    Dim result As Integer = defaultImageQuality
+                    Integer.TryParse(GetArg("image-quality", defaultImageQuality), result)
                     If result < 1 Then result = 1
                     If result > 100 Then result = 100
                     Return result

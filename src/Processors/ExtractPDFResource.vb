@@ -28,7 +28,7 @@ Namespace Processors
         End Property
 #End Region
 
-#Region "Contructors"
+#Region "Constructors"
         Public Sub New()
             MyBase.New()
         End Sub

@@ -23,7 +23,7 @@ Public Class FileInfo
 
     Public Property Exception As Exception = Nothing
 
-    Public Property PasswordProtectd As Boolean = False
+    Public Property PasswordProtected As Boolean = False
 
     Public Property HasAuthentication As Boolean = False
 
@@ -40,7 +40,7 @@ Public Class FileInfo
                                 {"file_type_desc", FileType.ToString.ToLower},
                                 {"page_count", PageCount},
                                 {"size", Size},
-                                {"password_protectd", PasswordProtectd}
+                                {"password_protectd", PasswordProtected}
     }
         If Properties IsNot Nothing AndAlso Properties.Count > 0 Then
             result.Add("properties", Properties)
@@ -65,7 +65,7 @@ Public Class FileInfo
         result.AppendLine(String.Format("File Name: {1}{0}", InputFile.FileName, vbTab))
         result.AppendLine(String.Format("File Size: {1}{0} Bytes", Size, vbTab))
         result.AppendLine(String.Format("Page Count: {1}{0}", PageCount, vbTab))
-        If PasswordProtectd Then
+        If PasswordProtected Then
             result.AppendLine(String.Format("Encrypted: {1}{0}", "Yes", vbTab))
         End If
         If Not Properties Is Nothing Then
@@ -166,7 +166,7 @@ Public Class FileInfo
                         For Each kvp In CType(doc.Info, System.Collections.Generic.Dictionary(Of String, String))
                             result.Properties.Add(kvp.Key, kvp.Value)
                         Next
-                        ' This reflects encryption of a file that did open. PasswordProtectd is
+                        ' This reflects encryption of a file that did open. PasswordProtected is
                         ' set only when opening fails on the password.
                         result.HasAuthentication = doc.IsEncrypted
                     End Using
@@ -225,7 +225,7 @@ Public Class FileInfo
             result.Exception = ex
             ' Password detection depends on the exception message mapping to InvalidPassword.
             If BaseProcessor.GetStateFromException(ex.Message) = EnumState.InvalidPassword Then
-                result.PasswordProtectd = True
+                result.PasswordProtected = True
             End If
         End Try
         Return result

@@ -69,12 +69,12 @@ Namespace Processors
             ''' <summary>
             ''' The colors are read from the arguments on every access; nothing is cached.
             ''' </summary>
-            Friend ReadOnly Property BackgrondColor() As Color
+            Friend ReadOnly Property BackgroundColor() As Color
                 Get
                     Return Zenvitor.CommUtilities.Utils.ColorHx16toRGB(GetArg("background-color", "#fff"))
                 End Get
             End Property
-            Friend ReadOnly Property BoderColor() As Color
+            Friend ReadOnly Property BorderColor() As Color
                 Get
                     Return Zenvitor.CommUtilities.Utils.ColorHx16toRGB(GetArg("border-color", "#fff"))
                 End Get

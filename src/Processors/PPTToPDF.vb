@@ -69,7 +69,7 @@ Namespace Processors
             ' though accuracy was requested.
             result.ConvertPriority = enumConvertPriority.Speed
 
-            Dim presentation As Aspose.Slides.Presentation = GetAsposeSliderPresentation(options.InputFile, options.InputPassword)
+            Dim presentation As Aspose.Slides.Presentation = GetAsposeSlidesPresentation(options.InputFile, options.InputPassword)
 
             'Set options
             Dim pdfOptions As New Aspose.Slides.Export.PdfOptions()

@@ -83,12 +83,12 @@ Public Class PdfToImage
 
             ' Resolution comes from ImageQuality (40 to 300). JPEG compression quality is fixed at
             ' 100 and does not follow it.
-            Dim rOptions As New Resolution(options.ImageQuality)
-            Dim bmpDevice As New Aspose.Pdf.Devices.BmpDevice(rOptions)
-            Dim gifDevice As New Aspose.Pdf.Devices.GifDevice(rOptions)
-            Dim jpegDevice As New Aspose.Pdf.Devices.JpegDevice(rOptions, 100)
-            Dim pngDevice As New Aspose.Pdf.Devices.PngDevice(rOptions)
-            Dim tiffDevice As New Aspose.Pdf.Devices.TiffDevice(rOptions)
+            Dim pageResolution As New Resolution(options.ImageQuality)
+            Dim bmpDevice As New Aspose.Pdf.Devices.BmpDevice(pageResolution)
+            Dim gifDevice As New Aspose.Pdf.Devices.GifDevice(pageResolution)
+            Dim jpegDevice As New Aspose.Pdf.Devices.JpegDevice(pageResolution, 100)
+            Dim pngDevice As New Aspose.Pdf.Devices.PngDevice(pageResolution)
+            Dim tiffDevice As New Aspose.Pdf.Devices.TiffDevice(pageResolution)
             For Each i In page_list
                 If (i <= page_count) Then
                     ' Page 7 of report.pdf as Jpeg gives "report-0007.jpeg". The extension is the
@@ -181,19 +181,19 @@ Public Class PdfToImage
 
         Public ReadOnly Property ImageQuality() As Integer
             Get
-                Dim qualitystr As Double = 100
+                Dim quality As Double = 100
                 ' TryParse sets the value to 0 when parsing fails, so a non-numeric argument ends
                 ' up at the lowest setting.
-                Double.TryParse(GetArg("image-quality", 100), qualitystr)
-                If qualitystr < 0 Then
-                    qualitystr = 0
+                Double.TryParse(GetArg("image-quality", 100), quality)
+                If quality < 0 Then
+                    quality = 0
                 End If
-                If qualitystr > 100 Then
-                    qualitystr = 100
+                If quality > 100 Then
+                    quality = 100
                 End If
 
                 ' Maps 0..100 linearly onto 40..300: 0 gives 40, 50 gives 170, 100 gives 300.
-                Return CInt(qualitystr * 2.6 + 40)
+                Return CInt(quality * 2.6 + 40)
             End Get
         End Property
 

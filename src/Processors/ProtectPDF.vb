@@ -21,8 +21,8 @@ Namespace Processors
             ' Cloud processing is tried first for Quality. On success its result is returned as
             ' is, with no progress callbacks from this method.
             If options.ConvertPriority = enumConvertPriority.Quality Then
-                Dim opt2 As New CloudPDFConvert.Options With {.InputFiles = options.InputFiles, .OutputDir = options.OutputDir, .ActionType = Actions.enumActionType.ProtectPdf, .InnerOptions = options}
-                result = CloudPDFConvert.Instance.Convert(opt2, onProgressChangedDelegate, Nothing, onTrackDelegate)
+                Dim cloudOptions As New CloudPDFConvert.Options With {.InputFiles = options.InputFiles, .OutputDir = options.OutputDir, .ActionType = Actions.enumActionType.ProtectPdf, .InnerOptions = options}
+                result = CloudPDFConvert.Instance.Convert(cloudOptions, onProgressChangedDelegate, Nothing, onTrackDelegate)
                 If result.State = EnumState.Success Then
                     result.EndTime = Now
                     result.InputOptions = options

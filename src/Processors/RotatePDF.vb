@@ -87,7 +87,7 @@ Namespace Processors
             Friend Function GetRotateArgs(totalPageCount As Integer) As Dictionary(Of Aspose.Pdf.Rotation, ArrayList)
 
                 ' Only these keys are accepted, so any other key such as "45" is ignored.
-                Dim ralist As String() = {"90", "180", "270"}
+                Dim acceptedAngles As String() = {"90", "180", "270"}
 
                 Dim rotateDict As New Dictionary(Of Aspose.Pdf.Rotation, ArrayList)
 
@@ -101,17 +101,17 @@ Namespace Processors
                         Return rotateDict
                     End If
 
-                    For Each properyObject As JProperty In jsonProperties
+                    For Each propertyObject As JProperty In jsonProperties
 
-                        Dim propertyKey As String = properyObject.Name
+                        Dim propertyKey As String = propertyObject.Name
 
-                        If Not Utils.InArray(propertyKey, ralist) Then
+                        If Not Utils.InArray(propertyKey, acceptedAngles) Then
                             Continue For
                         End If
 
                         ' A temporary Options instance reuses GetRangeList to parse this
                         ' property's value as a page range.
-                        Dim rangeObj As New Options With {.PageRange = CStr(properyObject.Value)}
+                        Dim rangeObj As New Options With {.PageRange = CStr(propertyObject.Value)}
                         Dim rangeList As ArrayList = rangeObj.GetRangeList(totalPageCount)
 
                         ' An empty range is skipped, so no angle ever maps to an empty page list.

@@ -368,17 +368,17 @@ Namespace Processors
 
     Public Class ProcessResult
 
-        Private _state1 As EnumState = EnumState.Unknown
+        Private m_state As EnumState = EnumState.Unknown
         ''' <summary>
         ''' Assigning Success clears Exception, so a stored error survives only under a non-success
         ''' state. Setting Exception before switching to Success loses it.
         ''' </summary>
         Public Property State() As EnumState
             Get
-                Return _state1
+                Return m_state
             End Get
             Set(value As EnumState)
-                _state1 = value
+                m_state = value
                 If State = EnumState.Success Then
                     Exception = Nothing
                 End If
@@ -439,8 +439,8 @@ Namespace Processors
 
         Private ReadOnly Property ConvertMilliseconds As Integer
             Get
-                Dim sec As Long = Utils.GetTotalMilliseconds(EndTime) - Utils.GetTotalMilliseconds(StartTime)
-                Return CInt(sec)
+                Dim milliseconds As Long = Utils.GetTotalMilliseconds(EndTime) - Utils.GetTotalMilliseconds(StartTime)
+                Return CInt(milliseconds)
             End Get
         End Property
 
@@ -481,8 +481,8 @@ Namespace Processors
         ''' difference computed here, not divided down to seconds.
         ''' </summary>
         Public Shared Function GetStatisticsInfo(ByVal startTime As DateTime, ByVal endTime As DateTime) As Object
-            Dim sec As Long = Utils.GetTotalMilliseconds(endTime) - Utils.GetTotalMilliseconds(startTime)
-            If sec <= 0 Then
+            Dim milliseconds As Long = Utils.GetTotalMilliseconds(endTime) - Utils.GetTotalMilliseconds(startTime)
+            If milliseconds <= 0 Then
                 Return Nothing
             End If
 
@@ -491,7 +491,7 @@ Namespace Processors
             .EndTime = endTime.ToString("yyyy/MM/dd HH:mm:ss.fff"),
             .StartTimestamp = Utils.GetTimestamp(startTime, True),
             .EndTimestamp = Utils.GetTimestamp(endTime, True),
-            .TotalSeconds = sec
+            .TotalSeconds = milliseconds
             }
         End Function
 

@@ -51,8 +51,8 @@ Namespace Processors
             options.ConvertPriority = enumConvertPriority.Speed
             result.ConvertPriority = options.ConvertPriority
             If options.ConvertPriority = enumConvertPriority.Quality Then
-                Dim opt2 As New CloudPDFConvert.Options With {.InputFiles = options.InputFiles, .OutputDir = options.OutputDir, .ActionType = Actions.enumActionType.SplitPdf, .InnerOptions = options}
-                result = CloudPDFConvert.Instance.Convert(opt2, onProgressChangedDelegate, Nothing, onTrackDelegate)
+                Dim cloudOptions As New CloudPDFConvert.Options With {.InputFiles = options.InputFiles, .OutputDir = options.OutputDir, .ActionType = Actions.enumActionType.SplitPdf, .InnerOptions = options}
+                result = CloudPDFConvert.Instance.Convert(cloudOptions, onProgressChangedDelegate, Nothing, onTrackDelegate)
                 If result.State = EnumState.Success Then
                     result.EndTime = Now
                     result.InputOptions = options
@@ -64,12 +64,12 @@ Namespace Processors
             Dim fn = Path.GetFileNameWithoutExtension(options.InputFile)
 
             Dim inputDocument As Pdf.Document = BaseProcessor.GetAsposePdfDocument(options.InputFile, options.InputPassword)
-            Dim inputDoc As Pdf.PageCollection = inputDocument.Pages
+            Dim inputPages As Pdf.PageCollection = inputDocument.Pages
             Dim idxPage As Integer = 0
             Dim idxFile As Integer = 1
 
             If options.Type = OutputType.Every Then
-                For Each page As Pdf.Page In inputDoc
+                For Each page As Pdf.Page In inputPages
                     ' A LimitedPagesCount of 0 or less means no limit. With a limit of 3 on a
                     ' 10-page file, three files are written.
                     If options.LimitedPagesCount > 0 AndAlso idxPage >= options.LimitedPagesCount Then Exit For
@@ -88,16 +88,16 @@ Namespace Processors
                     idxPage += 1
                 Next
             ElseIf options.MergeAll Then
-                Dim ranges = options.GetRangeList(inputDoc.Count)
+                Dim ranges = options.GetRangeList(inputPages.Count)
                 Dim doc As Pdf.Document = BaseProcessor.GetAsposePdfDocument(Nothing, "")
                 For Each iPage In ranges
                     ' idxFile is reused here as a 1-based page number. Numbers beyond the page
                     ' count are skipped.
                     idxFile = CInt(iPage)
                     If options.LimitedPagesCount > 0 AndAlso idxPage >= options.LimitedPagesCount Then Exit For
-                    If idxFile <= inputDoc.Count Then
-                        doc.Pages.Add(inputDoc(idxFile))
-                        inputDoc(idxFile).Dispose()
+                    If idxFile <= inputPages.Count Then
+                        doc.Pages.Add(inputPages(idxFile))
+                        inputPages(idxFile).Dispose()
                         idxPage += 1
                     End If
                 Next
@@ -108,7 +108,7 @@ Namespace Processors
                 doc.Dispose()
                 result.OutputFiles.Add(newfn)
             Else
-                Dim ranges = options.GetRangeLists(inputDoc.Count)
+                Dim ranges = options.GetRangeLists(inputPages.Count)
                 For Each iRng As ArrayList In ranges
                     Dim doc As Pdf.Document = BaseProcessor.GetAsposePdfDocument(Nothing, "")
                     For Each iPage In iRng
@@ -116,9 +116,9 @@ Namespace Processors
                         ' Exit For leaves only this range. Later ranges still produce files,
                         ' holding just the ad page if one is appended.
                         If options.LimitedPagesCount > 0 AndAlso idxPage >= options.LimitedPagesCount Then Exit For
-                        If idxFile <= inputDoc.Count Then
-                            doc.Pages.Add(inputDoc(idxFile))
-                            inputDoc(idxFile).Dispose()
+                        If idxFile <= inputPages.Count Then
+                            doc.Pages.Add(inputPages(idxFile))
+                            inputPages(idxFile).Dispose()
                             idxPage += 1
                         End If
                     Next

@@ -294,7 +294,7 @@ Namespace Processors
                 ''' opacity, font and colours become CSS.
                 ''' </summary>
                 Friend Function GetTextStampHtml(page_size As System.Drawing.Size) As String
-                    Dim m_padding As Integer = 10
+                    Dim padding As Integer = 10
                     Dim text_align As CssTextAlign = CssTextAlign.center
                     Dim vertical_align As CssVerticalAlign = CssVerticalAlign.middle
                     Dim align_style As String = String.Empty
@@ -363,7 +363,7 @@ Namespace Processors
                     inner_style_list.Add($"font-size: {StampTextFontSize}px;")
 
                     Dim stamp_body As String = My.Resources.StampBody
-                    stamp_body = stamp_body.Replace("{PADDING}", m_padding & "px")
+                    stamp_body = stamp_body.Replace("{PADDING}", padding & "px")
                     stamp_body = stamp_body.Replace("{TEXT-ALIGN}", text_align.ToString)
                     stamp_body = stamp_body.Replace("{VERTICAL-ALIGN}", vertical_align.ToString)
                     stamp_body = stamp_body.Replace("{INNER-STYLE}", String.Join(vbCrLf, inner_style_list))
@@ -461,11 +461,11 @@ Namespace Processors
 
                     If options.StampType = StampPdf.StampType.Text Then
                         If "wkhtmltopdf" = "wkhtmltopdf" Then
-                            Dim html As String = WkHtmlToPdf.CreatePdf(setting.GetTextStampHtml(page_size), page_size)
-                            Dim one_page_pdf As Aspose.Pdf.Document = GetAsposePdfDocument(html, "")
+                            Dim one_page_pdf_file As String = WkHtmlToPdf.CreatePdf(setting.GetTextStampHtml(page_size), page_size)
+                            Dim one_page_pdf As Aspose.Pdf.Document = GetAsposePdfDocument(one_page_pdf_file, "")
                             ' The page is read from one_page_pdf, which is loaded above, so the
                             ' temporary file on disk can be removed first.
-                            Utils.DeleteFile(html)
+                            Utils.DeleteFile(one_page_pdf_file)
                             ' The generated one-page PDF already places the text within page_size. It
                             ' is therefore stamped from the top-left corner with zero indents instead
                             ' of reusing the position setting.
