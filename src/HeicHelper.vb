@@ -114,8 +114,7 @@ Public Class HeicHelper
             Dim arguments = $"""{inputfile}"""
             Dim log As Exception = Nothing
             Dim code As Integer = -1
-            Dim exif = Utils.GetProcessOutput(Config.FileZenvitorExifWrapper, arguments, log, code).Trim()
-            Return exif
+            Return Utils.GetProcessOutput(Config.FileZenvitorExifWrapper, arguments, log, code).Trim()
         Catch
         End Try
         ' An empty string means the tool call failed.

@@ -92,7 +92,7 @@ Namespace Processors
 
         Private Sub Proc_Aspose(ByRef options As Options, ByRef result As ProcessResult)
             If result.State = EnumState.Success Then Exit Sub
-            Logger.StdOut(String.Format("{0}", "Proc_Aspose"), System.ConsoleColor.White)
+            Logger.StdOut("Proc_Aspose", System.ConsoleColor.White)
 
             Try
                 ' The document is decrypted before optimizing, so the saved output carries no
@@ -125,7 +125,7 @@ Namespace Processors
 
         Private Sub Proc_Cpdf(ByRef options As Options, ByRef result As ProcessResult)
             If result.State = EnumState.Success Then Exit Sub
-            Logger.StdOut(String.Format("{0}", "Proc_Cpdf"), System.ConsoleColor.White)
+            Logger.StdOut("Proc_Cpdf", System.ConsoleColor.White)
 
             Try
                 options.OutputFile = options.GetOutputFile
@@ -143,7 +143,7 @@ Namespace Processors
 
         Private Sub Proc_APDCMPSDK(ByRef options As Options, ByRef result As ProcessResult)
             If result.State = EnumState.Success Then Exit Sub
-            Logger.StdOut(String.Format("{0}", "Proc_SolidFProc_APDCMPSDKramework"), System.ConsoleColor.White)
+            Logger.StdOut("Proc_APDCMPSDK", System.ConsoleColor.White)
 
             Try
                 options.OutputFile = options.GetOutputFile

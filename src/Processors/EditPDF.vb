@@ -12,7 +12,7 @@ Public Class EditPDF
             If m_instance Is Nothing Then
                 m_instance = New EditPDF
             End If
-            Return CType(m_instance, EditPDF)
+            Return m_instance
         End Get
     End Property
 #End Region

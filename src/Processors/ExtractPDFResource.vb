@@ -23,7 +23,7 @@ Namespace Processors
                 If m_instance Is Nothing Then
                     m_instance = New ExtractPDFResource
                 End If
-                Return CType(m_instance, ExtractPDFResource)
+                Return m_instance
             End Get
         End Property
 #End Region

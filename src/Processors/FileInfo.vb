@@ -161,9 +161,7 @@ Public Class FileInfo
                 Case EnumFileType.Pdf
                     Using doc As New Aspose.Pdf.Document(inputFile, password)
                         result.PageCount = doc.Pages.Count
-                        ' The cast relies on the document info being a string dictionary. If it is
-                        ' not, the failure ends up in Exception like any load error.
-                        For Each kvp In CType(doc.Info, System.Collections.Generic.Dictionary(Of String, String))
+                        For Each kvp In doc.Info
                             result.Properties.Add(kvp.Key, kvp.Value)
                         Next
                         ' This reflects encryption of a file that did open. PasswordProtected is

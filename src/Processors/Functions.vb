@@ -82,8 +82,7 @@ Namespace Processors
             If dict.ContainsValue(func) Then
                 ' Single throws if two keys share this value, so each tool must appear only once
                 ' in dict.
-                Dim key = dict.Single(Function(s) s.Value = func).Key
-                Return key
+                Return dict.Single(Function(s) s.Value = func).Key
             End If
             Return "unknown"
         End Function

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Net
 Imports System.Threading
 Imports Zenvitor.CommUtilities
 Imports System.Xml
@@ -329,7 +328,6 @@ Namespace Processors
             Dim status As New TaskStatus()
             Dim uploadCompleteSignal As New CountdownEvent(1)
             Dim http As New EasyHttp()
-            Dim client As New WebClient()
             http.UploadFileAsync(url, postData, uploadKey, file, header,
                                Sub(sender, e) CallbackProgress(Steps.Uploading, e.ProgressPercentage),
                                Sub(sender, e)
@@ -356,7 +354,6 @@ Namespace Processors
             m_debugDelegate = onDebugDelegate
             Dim result As New ProcessResult()
             m_progressChangedDelegate = onProgressChangedDelegate
-            m_debugDelegate = onDebugDelegate
             ' The path is resolved once, before either branch, so upload, download and the
             ' existence check below all use the same file.
             options.OutputFile = options.GetOutputFile()

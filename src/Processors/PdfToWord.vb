@@ -83,7 +83,7 @@ Namespace Processors
                 End If
             End If
 
-            DD(String.Format("Failover to local convert"))
+            DD("Failover to local convert")
             ' Marks the output as coming from the local conversion.
             processResult.ConvertPriority = enumConvertPriority.Speed
 

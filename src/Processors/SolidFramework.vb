@@ -209,7 +209,7 @@ Namespace Processors
                 For Each it As String In items
                     If IsNumeric(it) Then
                         If it > 0 AndAlso Not arr.Contains(Int32.Parse(it)) Then
-                            arr.Add(CInt(Int32.Parse(it)))
+                            arr.Add(Int32.Parse(it))
                         End If
                     Else
                         ' "z" stands for the last page, so with totalCount 10, "z-8" gives 8,9,10.
@@ -287,7 +287,7 @@ Namespace Processors
                     Dim arr_grp = New ArrayList()
                     If IsNumeric(it) Then
                         If Not arr_grp.Contains(it) AndAlso it > 0 AndAlso it <= totalCount Then
-                            arr_grp.Add(CInt(Int32.Parse(it)))
+                            arr_grp.Add(Int32.Parse(it))
                         End If
                     Else
                         If it.Contains("-"c) Then '1-3

@@ -376,8 +376,7 @@ Namespace Processors
 
 
                     ' The filled stamp body becomes the {BODY} of the outer HTML template.
-                    Dim template As String = My.Resources.HtmlTemplate.Replace("{BODY}", stamp_body)
-                    Return template
+                    Return My.Resources.HtmlTemplate.Replace("{BODY}", stamp_body)
                 End Function
 
                 Public Sub New(arg As Object, totalPageCount As Integer)
@@ -547,7 +546,7 @@ Namespace Processors
                                 .LeftMargin = 0,
                                 .RightMargin = 0,
                                 .OutlineWidth = 0,
-                                .Zoom = 0.75
+                                .Zoom = Helper.PixelToPointRatio
                             }
 
                         Dim position_info = setting.StampPosition

@@ -67,7 +67,7 @@ Namespace Processors
             Dim totalPageCount As Integer = wordDocument.PageCount
 
             'get the total node count
-            Dim totalNodeCount As Integer = CType(wordDocument.Document, Aspose.Words.CompositeNode).ChildNodes.Count
+            Dim totalNodeCount As Integer = wordDocument.Document.ChildNodes.Count
 
             Dim rangeList As ArrayList = options.GetRangeList(totalPageCount)
 
@@ -93,16 +93,16 @@ Namespace Processors
                     If pageNumber <= totalNodeCount Then
 
                         ' Range numbers are 1-based, while ChildNodes is 0-based.
-                        Dim n As Aspose.Words.Node = CType(wordDocument.Document, Aspose.Words.CompositeNode).ChildNodes(pageNumber - 1)
+                        Dim n As Aspose.Words.Node = wordDocument.Document.ChildNodes(pageNumber - 1)
 
                         Dim m As New MemoryStream()
                         '将单个节点保存为新的word对象
                         Dim tempWordDocument As Aspose.Words.Document = GetAsposeWordDocument(Nothing, "")
                         ' Clears the new document so that the imported node is its only content.
-                        CType(tempWordDocument, Aspose.Words.CompositeNode).RemoveAllChildren()
+                        tempWordDocument.RemoveAllChildren()
                         '导入节点
                         Dim tempNode As Aspose.Words.Node = tempWordDocument.ImportNode(n, True, Aspose.Words.ImportFormatMode.KeepSourceFormatting)
-                        CType(tempWordDocument, Aspose.Words.CompositeNode).AppendChild(tempNode)
+                        tempWordDocument.AppendChild(tempNode)
 
                         'save current page to memory stream
                         tempWordDocument.Save(m, Aspose.Words.SaveFormat.Pdf)
