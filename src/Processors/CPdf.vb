@@ -65,8 +65,7 @@ Namespace Processors
                 Return ExitSuccess(EasyProcess.RunProcess(ExecFile, cmdArg, 1800))
             Catch ex As Exception
             End Try
-            ' Reached when the tool reports failure is not the case only; any exception above also
-            ' ends here as False.
+            ' Reached only when an exception was thrown above.
             Return False
         End Function
 

@@ -1,7 +1,7 @@
 Imports System.Drawing.Drawing2D
 Imports System.Drawing.Imaging
 Imports System.IO
-Imports Aspose.PDF
+Imports Aspose.Pdf
 Imports Kaliko.ImageLibrary
 Namespace Processors
 

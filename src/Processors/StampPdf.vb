@@ -1,6 +1,5 @@
 Imports Aspose.Pdf
 Imports System.IO
-Imports FennoTix.Actions
 Imports Zenvitor.CommUtilities
 Imports Newtonsoft.Json.Linq
 
